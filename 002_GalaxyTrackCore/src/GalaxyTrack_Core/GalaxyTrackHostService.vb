@@ -1,0 +1,119 @@
+Imports GalaxyTrackHostLibrary
+Imports System.ServiceModel
+Imports RenleTro.Logger
+
+
+Namespace GalaxyTrack_Core
+''' <summary>
+''' A single instance serves every client, so all sessions share the one subscriber list.
+''' </summary>
+<ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)> _
+Public Class GalaxyTrackHostService
+    Implements IGalaxyTrackHostService
+
+    Private Shared _EventSubscribers As New List(Of IGalaxyTrackHostServiceEvents)
+    Private Shared _EventSubscribersRemove As New List(Of IGalaxyTrackHostServiceEvents)
+
+    Shared Sub New()
+        AddHandler SystemManager.StationChanged, AddressOf OnStationChanged
+    End Sub
+
+    Public Function GetVersion() As String Implements IGalaxyTrackHostService.GetVersion
+        Return My.Application.Info.Version.ToString
+    End Function
+
+    Public Sub SetLogLevel(Level As Integer) Implements IGalaxyTrackHostService.SetLogLevel
+        ' Only 0 to 5 inclusive is accepted; other values keep the current loggers.
+        If Level < 0 OrElse Level > 5 Then
+            AppLogger.LogMsgUncond(LogLevel.Error, "Invalid log level ({0}) detected.  Must be between 0 and 5", Level.ToString)
+            Return
+        End If
+        ' All existing loggers are replaced by one event log logger at the new level.
+        AppLogger.Clear()
+        AppLogger.Add(New WindowsEventLogLogger(CType(Level, LogLevel), "CoreService", "GalaxyTrack"))
+        AppLogger.LogMsgUncond(LogLevel.Information, "Log Level {0} selected.", Level.ToString)
+    End Sub
+
+#Region "Subscription Management"
+
+    Public Sub Subscribe() Implements IGalaxyTrackHostService.Subscribe
+        AppLogger.LogMsg(LogLevel.Information, "Host Service - Subscribe - {0}", OperationContext.Current.SessionId)
+        AddSubscriber(OperationContext.Current.GetCallbackChannel(Of IGalaxyTrackHostServiceEvents))
+    End Sub
+
+    Public Sub Unsubscribe() Implements IGalaxyTrackHostService.Unsubscribe
+        AppLogger.LogMsg(LogLevel.Information, "Host Service - Unsubscribe - {0}", OperationContext.Current.SessionId)
+        RemoveSubscriber(OperationContext.Current.GetCallbackChannel(Of IGalaxyTrackHostServiceEvents))
+    End Sub
+
+#End Region
+
+#Region "System Proxy Functions"
+
+    Public Function GetAllStations() As System.Collections.Generic.List(Of GalaxyTrackHostLibrary.StationInfo) Implements IGalaxyTrackHostService.GetAllStations
+        Return SystemManager.GetAllStations
+    End Function
+
+    Public Function UpdateStationList() As Boolean Implements IGalaxyTrackHostService.UpdateStationList
+        Return SystemManager.UpdateStationList
+    End Function
+
+#End Region
+
+#Region "Event Handlers"
+
+    Private Shared Sub OnStationChanged(e As StationEventType, p As StationInfo)
+        If Not CARD_STATION And Not CARD_PLC Then _
+            Return
+        ' Failed callbacks are collected here and removed after the loop, because changing
+        ' _EventSubscribers inside For Each would throw.
+        Dim RemoveList As New List(Of IGalaxyTrackHostServiceEvents)
+        SyncLock _EventSubscribers
+            For Each s In _EventSubscribers
+                Try
+                    s.StationChanged(e, p)
+                Catch ex As CommunicationException
+                    AppLogger.LogMsg(LogLevel.Warning, "Host Service - OnStationChanged exception. " & ex.Message & ex.StackTrace)
+                    RemoveList.Add(s)
+                End Try
+            Next
+        End SyncLock
+        RemoveSubscriber(RemoveList)
+    End Sub
+
+    Private Shared Sub RemoveSubscriber(ByVal e As List(Of IGalaxyTrackHostServiceEvents))
+        If e.Count > 0 Then
+            For Each s In e
+                Try
+                    RemoveSubscriber(s)
+                Catch ex As Exception
+                End Try
+            Next
+            ' This empties the caller's list.
+            e.Clear()
+        End If
+    End Sub
+
+    Private Sub AddSubscriber(ByVal e As IGalaxyTrackHostServiceEvents)
+        SyncLock _EventSubscribers
+            ' Nothing is ignored, but duplicates are kept: two Subscribe calls add two entries and
+            ' get two notifications.
+            If e IsNot Nothing Then _EventSubscribers.Add(e)
+        End SyncLock
+    End Sub
+
+    Private Shared Sub RemoveSubscriber(ByVal e As IGalaxyTrackHostServiceEvents)
+        SyncLock _EventSubscribers
+            Try
+                ' List.Remove deletes only the first match, so one Unsubscribe leaves any
+                ' duplicate entry in place.
+                _EventSubscribers.Remove(e)
+            Catch ex As Exception
+            End Try
+        End SyncLock
+    End Sub
+
+#End Region
+
+End Class
+End Namespace

@@ -1,0 +1,3 @@
+Class ILLicenseModule
+
+End Class
