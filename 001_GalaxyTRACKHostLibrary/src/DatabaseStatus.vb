@@ -33,3 +33,5 @@ Public Class DatabaseStatus
     End Sub
 
 End Class
+
+Public Delegate Sub DatabaseStateChangedDelegate(ByVal DbStatus As DatabaseStatus)

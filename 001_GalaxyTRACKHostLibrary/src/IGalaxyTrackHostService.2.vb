@@ -19,3 +19,11 @@ Public Interface IGalaxyTrackHostService
     <OperationContract()>  _
     Function UpdateStationList() As Boolean
 End Interface
+
+''' <summary>
+''' Callbacks from the host to a subscribed client. One-way, so the host does not wait for the client.
+''' </summary>
+Public Interface IGalaxyTrackHostServiceEvents
+    <OperationContract(IsOneWay:=True)>  _
+    Sub StationChanged(EventType As StationEventType, StnInfo As StationInfo)
+End Interface

@@ -2,9 +2,11 @@
 ''' Values follow declaration order from 0, so reordering changes stored or transmitted numbers.
 ''' </summary>
 Public Enum StationEventType
-    Added
-    ConnectionStatusChanged
-    Modified
+    Created
+    ConnectionStateUpdate
+    InfoUpdate
     Removed
-    StatusChanged
+    StateUpdate
 End Enum
+
+Public Delegate Sub StationChangedDelegate(ByVal EventType As StationEventType, ByVal StnInfo As StationInfo)

@@ -27,6 +27,9 @@ Public Class StationInfo
         StnMaster = StnConfig
         Me.StnStatus = StnStatus
     End Sub
+    Public Sub New(StnConfig As StationMaster)
+        Me.New(StnConfig, New StationStatus)
+    End Sub
     Public Sub StationLoggedOn()
 
         ' One DateTime.Now value (local time) is used for both fields, so LastTxTime equals

@@ -11,6 +11,10 @@ Namespace GalaxyTrack_Core
 Public Class GalaxyTrackHostService
     Implements IGalaxyTrackHostService
 
+    ''' <summary>Kinds of station whose changes are passed on to subscribers.</summary>
+    Private Const CARD_STATION As Boolean = True
+    Private Const CARD_PLC As Boolean = False
+
     Private Shared _EventSubscribers As New List(Of IGalaxyTrackHostServiceEvents)
     Private Shared _EventSubscribersRemove As New List(Of IGalaxyTrackHostServiceEvents)
 

@@ -17,9 +17,9 @@ Public Class SvcMain
         ' Event Logger info Initialization
         Me.EventLog.Log = Messages.GetString(236)
         EventLog.Source = Messages.GetString(8212)
-        If Not Diagnostics.EventLog.SourceExists(Messages.GetString(8212)) Then
+        If Not System.Diagnostics.EventLog.SourceExists(Messages.GetString(8212)) Then
             ' Creating an event source requires administrative rights.
-            Diagnostics.EventLog.CreateEventSource(Messages.GetString(8212), Messages.GetString(236))
+            System.Diagnostics.EventLog.CreateEventSource(Messages.GetString(8212), Messages.GetString(236))
         End If
         If EventLog.MaximumKilobytes <> 10240 Then
             ' Caps the log at 10 MB, and writes the size only when it differs.
@@ -90,10 +90,10 @@ Public Class SvcMain
         End If
 
         mSysMgr = SystemManager.GetInstance()
-        mUIHost = New ServiceHost(GetType(ServiceLibrary.UIEndPoint))
+        mUIHost = New ServiceHost(GetType(GalaxyTrackHostService))
         ' If an Open call throws, OnStart fails and the service does not start.
         mUIHost.Open()
-        mClientHost = New ServiceHost(GetType(ServiceLibrary.ClientEndPoint))
+        mClientHost = New ServiceHost(GetType(GalaxyTrackData))
         mClientHost.Open()
         mSysMgr.Start()
     End Sub

@@ -17,7 +17,7 @@ Public Class SystemManager
     Protected Shared mSysMgr As New SystemManager
 
     'Configuration file name
-    Protected Const ConfigFileName As String = "HostConfig.xml"
+    Friend Const ConfigFileName As String = "HostConfig.xml"
 
     'Stations related
     Protected Shared mStnMgr As StationManager

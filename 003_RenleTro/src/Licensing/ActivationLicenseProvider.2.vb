@@ -12,7 +12,7 @@ Partial Friend Class ActivationLicenseProvider
     Private Shared _cachedKey As String
     Private Shared _cachedHostKey As String
 
-    Friend Shared Function BuildFingerprint(ByVal use1 As Boolean, ByVal use2 As Boolean, ByVal use3 As Boolean, ByVal use4 As Boolean, ByVal use5 As Boolean, ByVal use6 As Boolean, ByVal useCachedKey As Boolean) As String
+    Friend Shared Function BuildFingerprint(ByVal use1 As Boolean, ByVal use2 As Boolean, ByVal use3 As Boolean, ByVal use4 As Boolean, ByVal use5 As Boolean, ByVal use6 As Boolean, ByVal useCachedKey As Boolean, Optional ByVal readBoard As Func(Of String) = Nothing) As String
 
         SyncLock _syncLock
 
@@ -53,7 +53,7 @@ Partial Friend Class ActivationLicenseProvider
             End If
 
             If use3 Then
-                Dim hashed3 As Byte() = Resources2.StringLookup.Transform(System.Text.Encoding.Unicode.GetBytes(ReadIdentifier3()))
+                Dim hashed3 As Byte() = Resources2.StringLookup.Transform(System.Text.Encoding.Unicode.GetBytes(If(readBoard Is Nothing, ReadIdentifier3(), readBoard())))
                 fingerprint &= hashed3(3).ToString(Resources2.StringLookup.GetString(1566))
                 fingerprint = fingerprint & hashed3(11).ToString(Resources2.StringLookup.GetString(1566)) & Resources2.StringLookup.GetString(8340)
             Else

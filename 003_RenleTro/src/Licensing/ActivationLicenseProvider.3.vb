@@ -48,7 +48,7 @@ Namespace Licensing
                             Case "EnforceEthernetMACs" : AllowSync = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceHardDiskFree" : AllowBackup = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceHardDiskSize" : AllowPlugins = MyClass.ParseFlag(u(v * 2 + 1))
-                            Case "EnforceHostName" : MachineName = MyClass.DecodeBase64Text(u(v * 2 + 1))
+                            Case "EnforceHostName" : ServerAddress = MyClass.DecodeBase64Text(u(v * 2 + 1))
                             Case "EnforceLocalIP" : AllowCrashReports = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceMotherboard" : AllowNetworkAccess = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceMotherboardSerialNumberBase64" : AllowLocalCache = MyClass.ParseFlag(u(v * 2 + 1))
@@ -66,7 +66,7 @@ Namespace Licensing
                             Case "LicenseDateProduced" : NextCheckDate = MyClass.ParseDate(u(v * 2 + 1))
                             Case "EnforceFunctionalityKey" : AllowDowngrade = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "MaximumMachinesAllowed" : CacheHours = MyClass.ParseInt(u(v * 2 + 1))
-                            Case "DateExpiredOverride" : AllowDateOverride = MyClass.ParseFlag(u(v * 2 + 1))
+                            Case "DateExpiredOverride" : AllowCaching = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "MachineCount" : CheckIntervalDays = MyClass.ParseInt(u(v * 2 + 1))
                             Case "CheckMaximumMachines" : AllowProxy = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceMotherboardRAID" : TimeoutSeconds = MyClass.ParseInt(u(v * 2 + 1))
@@ -77,7 +77,7 @@ Namespace Licensing
                             Case "LicenseActivationMethodPerson" : AllowFloating = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceOSUserName" : AllowHeartbeat = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceOSVersion" : AllowOfflineActivation = MyClass.ParseFlag(u(v * 2 + 1))
-                            Case "EnforceTimeZone" : AllowTimeZoneChange = MyClass.ParseFlag(u(v * 2 + 1))
+                            Case "EnforceTimeZone" : AllowOnlineActivation = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceCurrentTime" : AllowPhoneRecovery = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceEthernetMACIPs" : AllowKeyReset = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceHardDiskVolumes" : AllowTransfer = MyClass.ParseFlag(u(v * 2 + 1))
@@ -89,7 +89,7 @@ Namespace Licensing
                             Case "EnforceComputerSerialNumber" : AllowSilentInstall = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceDisplayCount" : AllowAutomaticActivation = MyClass.ParseFlag(u(v * 2 + 1))
                             Case "EnforceDisplayCurrentResolution" : AllowDeactivation = MyClass.ParseFlag(u(v * 2 + 1))
-                            Case "ValidationMessageBase64" : ValidationMessage = MyClass.DecodeBase64Text(u(v * 2 + 1))
+                            Case "ValidationMessageBase64" : WelcomeMessage = MyClass.DecodeBase64Text(u(v * 2 + 1))
                             Case "ValidationMessageCategoryBase64" : ExpiredMessage = MyClass.DecodeBase64Text(u(v * 2 + 1))
                             Case "LicenseCompanyNameBase64" : TrialMessage = MyClass.DecodeBase64Text(u(v * 2 + 1))
                             Case "LicenseRequestedByBase64" : InvalidKeyMessage = MyClass.DecodeBase64Text(u(v * 2 + 1))
@@ -101,7 +101,7 @@ Namespace Licensing
                             Case "ModuleName_Control_UICoreBase64" : ContactMessage = MyClass.DecodeBase64Text(u(v * 2 + 1))
                             Case "ModuleName_Control_StatusMessageBase64" : DeactivationMessage = MyClass.DecodeBase64Text(u(v * 2 + 1))
                             Case Resources2.StringLookup.GetString(17086) : AllowCustomMessages = MyClass.ParseFlag(u(v * 2 + 1))
-                            Case "DayOffset" : DayOffset = MyClass.ParseInt(u(v * 2 + 1))
+                            Case "DayOffset" : ReminderDays = MyClass.ParseInt(u(v * 2 + 1))
                             Case "MachineRegistrationKey" : CustomMessage = MyClass.DecodeBase64Text(u(v * 2 + 1))
                             Case "TokenKey" : FooterText = MyClass.DecodeBase64Text(u(v * 2 + 1))
                             Case Resources2.StringLookup.GetString(17230)
@@ -117,7 +117,7 @@ Namespace Licensing
                     If RequireSignature Or _
                         AllowRemoteCheck Or _
                         AllowDowngrade Or _
-                        AllowDateOverride Or _
+                        AllowCaching Or _
                         AllowProxy Or _
                         AllowCompression Then
                         AllowAnonymous = False
@@ -254,6 +254,9 @@ Namespace Licensing
             End Function
 
         End Class
+
+        <GeneratedCode("wsdl", "2.0.50727.42")> _
+        Friend Delegate Sub ActivateCompletedEventHandler(ByVal sender As Object, ByVal e As ActivateCompletedEventArgs)
 
 #End Region
 

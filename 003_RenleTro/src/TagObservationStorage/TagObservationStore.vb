@@ -293,11 +293,11 @@ Namespace TagObservationStorage
 
         Public Sub New(ByVal dbDirectory As String)
 
-            ' This list is Shared but rebuilt by every instance constructor. Its only entry is the
-            ' version table, so CreateMissingTables and CreateTagObsTables never create
-            ' TagObservationLog.
+            ' This list is Shared but rebuilt by every instance constructor. CreateTagObsTables and
+            ' CreateMissingTables create the tables listed here.
             ColumnsAndTypeTSQL = New SortedList(Of String, String)
             ColumnsAndTypeTSQL.Add("DBVersionMidalor", "CREATE TABLE DBVersionMidalor (ComponentName nvarchar(32) NOT NULL PRIMARY KEY, CompVersion nvarchar(16) NOT NULL)")
+            ColumnsAndTypeTSQL.Add("TagObservationLog", CreateObsLogTableSql)
             mSDFDB = Path.Combine(dbDirectory, SDFDB)
             mDbVersionFile = Path.Combine(dbDirectory, "DBVersionMidalor.now")
             mSDFConnString = String.Concat("Data Source=", mSDFDB, "")

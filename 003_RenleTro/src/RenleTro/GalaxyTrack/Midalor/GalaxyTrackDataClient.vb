@@ -56,7 +56,7 @@ Namespace RenleTro.GalaxyTrack.Midalor
             Return MyBase.Channel.SetStationStatus_v2(Status)
         End Function
 
-        Public Function LogTagObservation(ByVal TagObs As RenleTro.RFID.EPCglobal.TagObservation) As RenleTro.GalaxyTrack.Midalor.StationReply Implements RenleTro.GalaxyTrack.Midalor.IGalaxyTrackData.LogTagObservation
+        Public Function LogTagObservation(ByVal TagObs As RenleTro.GalaxyTrack.Midalor.TagObservation) As RenleTro.GalaxyTrack.Midalor.StationReply Implements RenleTro.GalaxyTrack.Midalor.IGalaxyTrackData.LogTagObservation
             Return MyBase.Channel.LogTagObservation(TagObs)
         End Function
 

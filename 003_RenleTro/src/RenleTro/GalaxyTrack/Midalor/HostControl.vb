@@ -78,6 +78,10 @@ Partial Public Class HostControl
     Public Event TagObservationStored _
         As HostControl.TagObservationStoredDelegate
 
+    Public Delegate Sub ConnectionStatusChangedDelegate(ByVal sender As HostControl, ByVal IsConnected As Boolean)
+    Public Delegate Sub TagObservationSentDelegate(ByVal sender As HostControl, ByVal TagObsCount As Integer)
+    Public Delegate Sub TagObservationStoredDelegate(ByVal sender As HostControl, ByVal TagObsCount As Integer)
+
     ''' <summary>
     ''' Bounds the in-memory queue. Once 1000 observations are waiting, LogTagObservation drops new
     ''' ones.
@@ -338,7 +342,7 @@ Partial Public Class HostControl
                                             New TimeSpan(0, 0, 10))
 
         ' Start our file handler
-        mFileHandler.Start()
+        mFileHandler.CreateAndOpen()
 
         ' Prep the wait handles
         Dim WaitHandles() As WaitHandle = New WaitHandle() _

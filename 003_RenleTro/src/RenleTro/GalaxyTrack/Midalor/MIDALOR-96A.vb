@@ -162,7 +162,7 @@ Partial Public Class MIDALOR96A
 #Region "public methods"
 
   Public Overrides Function GetEncodingString() As String
-    Return String.Format("{0}.{1}", FilterValue, SerialNumber)
+    Return String.Format("{0:d}.{1}.{2}", FilterValue, SignificantDigits, SerialNumber)
   End Function
 
   Public Function GetDisplayString() As String
@@ -276,7 +276,7 @@ Partial Public Class MIDALOR96A
     '   then prepend the omitted "urn:mellelio:tag:" prefix
     If Regex.IsMatch(Uri, "^" & UriTagType & ":.*" _
                      & UriRegexPatternTagBody) Then _
-      Uri = UriRegexPatternPrefix & Uri
+      Uri = UriMelleLioTagTypePrefix & Uri
 
     Dim Match As Match = Regex.Match(Uri, UriRegexPatternTag)
     If Not Match.Success Then
@@ -406,7 +406,7 @@ Partial Public Class MIDALOR96A
                                             "SerialNumberPrefix", SNPrefix, 0,
                                             MaxSerialPrefixLength)
     End If
-    If Not Regex.IsMatch(SNPrefix, UriRegexPatternTagBody) Then
+    If Not Regex.IsMatch(SNPrefix, "^" & VisibleASCII & "$") Then
       Throw New EPCFieldInvalidException(EncodingScheme, _
                                          "SerialNumberPrefix", SNPrefix)
     End If
@@ -436,9 +436,9 @@ Partial Public Class MIDALOR96A
                                          "Could not use the returned bytes " & _
                                          "as Unicode characters.")
     End Try
-    ' Whatever survives the byte filter must still match the tag-body pattern, or the field is
-    ' reported invalid.
-    If Not Regex.IsMatch(DecodedPrefix, UriRegexPatternTagBody) Then
+    ' Whatever survives the byte filter must still be visible ASCII, or the field is reported
+    ' invalid.
+    If Not Regex.IsMatch(DecodedPrefix, "^" & VisibleASCII & "$") Then
       Throw New EPCFieldInvalidException(EncodingScheme,
                                          "SerialNumberPrefix",
                                          EncodedSNPrefix,
@@ -451,6 +451,17 @@ Partial Public Class MIDALOR96A
 #End Region
 
 #Region "internal constructors"
+
+  ''' <summary>
+  ''' Creates a tag from its URI fields, e.g. 0, 5, "AB" and 42 for urn:mellelio:tag:midalor-96a:0.5.AB.42
+  ''' </summary>
+  Public Sub New(ByVal Filter As FilterValues, ByVal SignificantDigits As Byte, _
+                 ByVal SerialNumberPrefix As String, ByVal SerialNumberDigits As ULong)
+    MyBase.New(NumBits, FilterValueToAFI(Filter))
+    Me.SignificantDigits = SignificantDigits
+    Me.SerialNumberPrefix = SerialNumberPrefix
+    Me.SerialNumberDigits = SerialNumberDigits
+  End Sub
 
   Protected Friend Sub New(ByVal Gen2PC As UShort, ByVal EPCData() As UShort)
     Dim AFI As Byte = Functions.GetAFIFromPC(Gen2PC)
@@ -519,8 +530,8 @@ Public Class MIDALOR96Factory
   End Function
 
   Public Overrides Function IsValidTagEncoding(ByVal Uri As String) As Boolean
-    Return Regex.IsMatch(Uri, "^urn:" & MIDALOR96A.UriTagType & _
-                         ":.*" & MIDALOR96A.UriRegexPatternTagBody & "$")
+    Return Regex.IsMatch(Uri, MIDALOR96.UriRegexPatternTag) OrElse _
+           Regex.IsMatch(Uri, MIDALOR96.UriRegexPatternTagShort)
   End Function
 
   Public Overrides Function Create( _
@@ -554,6 +565,52 @@ Public Class MIDALOR96Factory
   End Sub
 
 #End Region
+
+End Class
+
+''' <summary>
+''' The sub-factory of MIDALOR96A tags; the AFIs they take are the same as MIDALOR96's.
+''' </summary>
+<CLSCompliant(False)> _
+<LicenseProvider(GetType(ActivationLicenseProvider))> _
+Public Class MIDALOR96AFactory
+  Inherits MIDALOR96Factory
+
+  Protected Shared Shadows mInstance As MIDALOR96AFactory
+  Shared Sub New()
+    LicenseManager.Validate(GetType(MIDALOR96AFactory))
+    mInstance = New MIDALOR96AFactory
+  End Sub
+  Public Shared Shadows ReadOnly Property Instance() As MIDALOR96AFactory
+    Get
+      Return mInstance
+    End Get
+  End Property
+
+  Public Shared Shadows Sub Register()
+    NonEPCTagFactory.Register(mInstance)
+  End Sub
+
+  Public Overrides Function IsValidTagEncoding(ByVal Uri As String) As Boolean
+    Return Regex.IsMatch(Uri, MIDALOR96A.UriRegexPatternTag) OrElse _
+           Regex.IsMatch(Uri, MIDALOR96A.UriRegexPatternTagShort)
+  End Function
+
+  Public Overrides Function Create( _
+    ByVal NumBits As Integer, ByVal Gen2PC As UShort, ByVal EPCData() As UShort) As NonEPCTag
+    Dim CreatedTag As MIDALOR96A = New MIDALOR96A(Gen2PC, EPCData)
+    If Not CreatedTag.IsValid Then
+      CreatedTag = Nothing
+    End If
+    Return CreatedTag
+  End Function
+
+  Public Overrides Function ParseTagEncodingUri(ByVal Uri As String) As NonEPCTag
+    Return MIDALOR96A.ParseTagEncodingURI(Uri)
+  End Function
+
+  Protected Sub New()
+  End Sub
 
 End Class
 End Namespace

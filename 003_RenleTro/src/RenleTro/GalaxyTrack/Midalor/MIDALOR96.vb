@@ -38,6 +38,11 @@ Partial Public Class MIDALOR96
     Public Const UriRegexPatternPrefix As String = "urn:mellelio:tag:" & UriTagType & ":"
 
     ''' <summary>
+    ''' Part of the tag URI before the tag type; ParseTagEncodingURI puts it before a short URI
+    ''' </summary>
+    Public Const UriRegexPatternPrefixBase As String = UriMelleLioTagTypePrefix
+
+    ''' <summary>
     ''' RegEx pattern that matches the filter value
     ''' </summary>
     Private Const FilterValuePattern As String = "[0-3]"
@@ -730,6 +735,15 @@ SerialNumberPattern & "$"
 #End Region
 
 #Region "Constructors"
+
+    ''' <summary>
+    ''' Creates a tag from its URI fields, e.g. 0, "ABC" and 42 for urn:mellelio:tag:midalor-96:0.ABC.000042
+    ''' </summary>
+    Public Sub New(ByVal FilterValue As FilterValues, ByVal SNPrefix As String, ByVal SerialNumber As UInteger)
+        MyBase.New(NumBits, FilterValueToAFI(FilterValue))
+        Me.SerialNumberPrefix = SNPrefix
+        Me.SerialNumberDigits = SerialNumber
+    End Sub
 
     Protected Friend Sub New( _
     ByVal Gen2PC As UInt16, _
