@@ -23,7 +23,11 @@ Public Class SvcMain
         End If
         If EventLog.MaximumKilobytes <> 10240 Then
             ' Caps the log at 10 MB, and writes the size only when it differs.
-            EventLog.MaximumKilobytes = 10240
+            Try
+                EventLog.MaximumKilobytes = 10240
+            Catch ex As NotSupportedException
+                ' Mono's local event log keeps no size cap.
+            End Try
         End If
 
     End Sub
