@@ -10,10 +10,8 @@ Namespace Licensing
         Shared Sub New()
             _syncLock = New Object
             KeyPrefix = ""
-            ' Placeholders: the 32-byte key and 16-byte IV that protect the stored licence data are
-            ' not in the repository.
-            Entropy = New Byte(31) {}
-            Salt = New Byte(15) {}
+            ' Entropy and Salt, the key and IV that protect the stored licence data, are not in the
+            ' repository: they stay Nothing, so no stored licence decrypts here.
         End Sub
 
         ''' <summary>
