@@ -317,7 +317,7 @@ ExitPoint:
         Dim RexCompare As Match = Regex.Match(SerialNumber, "([^0-9]*)([0-9]*)", RegexOptions.RightToLeft)
 
         If RexCompare.Success Then
-            Seg = RexCompare.Index
+            Seg = RexCompare.Groups(2).Index - 1
             Prefix = SerialNumber.Substring(0, Seg + 1)
             Number = SerialNumber.Substring(Seg + 1)
         Else
