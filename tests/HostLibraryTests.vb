@@ -68,9 +68,11 @@ Public Class HostLibraryTests
             ' Before its thread has subscribed, calls answer the not-connected defaults.
             Assert.Equal("", ui.GetVersion())
             Assert.Empty(ui.GetAllStations())
-            host.Open()
+            ' Started before the host: the failed first subscribe is retried.
             ui.Start()
-            Assert.True(connected.WaitOne(10000), "no connection change to True")
+            Thread.Sleep(500)
+            host.Open()
+            Assert.True(connected.WaitOne(15000), "no connection change to True")
             Assert.True(ui.IsConnected)
             Assert.NotNull(svc.Callback)
 

@@ -188,10 +188,15 @@ Public Class CoreUIControl
                             connectedLastPass = False
                         End If
 
-                        ' The stopwatch only runs after a drop. Reset below stops it and sets it
-                        ' to zero.
+                        ' Each attempt restarts the stopwatch, so a failed one is retried on a
+                        ' later pass.
                         If retryTimer.ElapsedMilliseconds > Me.mConnectRetryPeriodMS Then
-                            retryTimer.Reset()
+                            retryTimer.Restart()
+                            If mGalaxyTrackHostClient.State <> CommunicationState.Created Then
+                                ' A client whose open failed or dropped stays faulted: use a new one.
+                                mGalaxyTrackHostClient.Abort()
+                                mGalaxyTrackHostClient = New GalaxyTrackHostClient(mIpCallbackHandler, mEndPointName)
+                            End If
                             ' The first call on a Created WCF client opens its channel. If this
                             ' throws, the exception is logged and connectedLastPass stays
                             ' unchanged.
