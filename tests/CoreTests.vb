@@ -6,7 +6,6 @@ Imports System.ComponentModel
 Imports System.Data.SqlClient
 Imports System.IO
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
 Imports System.ServiceModel
 Imports GalaxyTrack_Core
@@ -14,6 +13,9 @@ Imports GalaxyTrackHostLibrary
 Imports RenleTro.GalaxyTrack.Midalor
 Imports RenleTro.Logger
 Imports Xunit
+
+' The tests share loopback ports and static state (App.Configuration, event handlers): one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class CoreTests
 

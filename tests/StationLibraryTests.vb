@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Runtime.CompilerServices
 Imports System.ServiceModel
 Imports RenleTro.GalaxyTrack.Midalor
@@ -126,7 +125,7 @@ Public Class StationLibraryTests
     ''' </summary>
     <Fact>
     Public Sub HostUriClient_TracksWhetherTheStationEndpointAnswers()
-        Dim address As New Uri("http://127.0.0.1:" & FreeLoopbackPort() & "/GalaxyTrackData")
+        Dim address As New Uri("http://127.0.0.1:18733/GalaxyTrackData")
         Dim host As New ServiceHost(GetType(FakeStationEndpoint))
         host.AddServiceEndpoint(GetType(IGalaxyTrackData), New BasicHttpBinding(), address)
         Dim client As Object = Activator.CreateInstance(StationLibrary.GetType("ServiceProxies.HostUriClient", True), address)
@@ -150,14 +149,6 @@ Public Class StationLibraryTests
         Assert.Equal(ErrorCode.RecvError, lost.ErrCode)
         Assert.True(lost.IsTxError)
     End Sub
-
-    Private Shared Function FreeLoopbackPort() As Integer
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        Return port
-    End Function
 
     ''' <summary>A station endpoint of the core for the link test: every call succeeds.</summary>
     Public Class FakeStationEndpoint
