@@ -82,10 +82,6 @@ Namespace RenleTro.RFID.EPCglobal.TDS
         Public MustOverride ReadOnly Property UriTagPrefix() As String
         Public MustOverride Function GetEncodingString() As String
 
-        Public Overridable Function IsValid() As Boolean
-            Return mEPCData.Length = GetNumWordsFromPC(mProtocolControl)
-        End Function
-
         Protected ReadOnly Property TotalBits() As Integer
             Get
                 Return If(mNumBits > 0, mNumBits, mEPCData.Length * 16)

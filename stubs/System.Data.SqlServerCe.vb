@@ -78,17 +78,6 @@ Namespace System.Data.SqlServerCe
 
         Public Property CommandText() As String
 
-        ''' <summary>Parameters are named as in SQL CE (@Name); SQLite takes the same names.</summary>
-        Public ReadOnly Property Parameters() As DbParameterCollection
-            Get
-                Return mCommand.Parameters
-            End Get
-        End Property
-
-        Public Function CreateParameter() As DbParameter
-            Return mCommand.CreateParameter()
-        End Function
-
         Public Function ExecuteNonQuery() As Integer
             mCommand.CommandText = ToSqlite(CommandText)
             Return mCommand.ExecuteNonQuery()

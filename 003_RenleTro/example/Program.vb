@@ -13,6 +13,8 @@ Module Program
         Dim endpoint As String = If(args.Length > 0, args(0), ConfigurationManager.AppSettings("StationEndpoint"))
         Console.WriteLine("Station endpoint: " & endpoint)
         Try
+            MIDALOR96Factory.Register()
+            MIDALOR96AFactory.Register()
             Dim host As New HostControl(New Uri(endpoint))
             AddHandler host.ConnectionStatusChanged,
                 Sub(sender As HostControl, isConnected As Boolean) Console.WriteLine("Connection changed: " & If(isConnected, "connected", "not connected"))

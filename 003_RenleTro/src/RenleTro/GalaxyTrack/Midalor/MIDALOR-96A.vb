@@ -346,7 +346,7 @@ Partial Public Class MIDALOR96A
   End Function
 
   Public Shared Function IsSerialPrefixValid(ByVal Prefix As String) As Boolean
-    Return Regex.IsMatch(Prefix, UriRegexPatternTagBody)
+    Return Regex.IsMatch(Prefix, "^" & VisibleASCII & "$")
   End Function
 
   Public Shared Function IsSerialDigitsValid(ByVal SNDigits As String) As Boolean
