@@ -173,6 +173,7 @@ Public Class CoreUIControl
                             mGalaxyTrackHostClient.Unsubscribe()
 
                         End If
+                        mGalaxyTrackHostClient.Abort()
                         ' The new client starts in Created, so IsConnected is False until a call
                         ' opens it.
                         mGalaxyTrackHostClient = New GalaxyTrackHostClient(mIpCallbackHandler, mEndPointName)

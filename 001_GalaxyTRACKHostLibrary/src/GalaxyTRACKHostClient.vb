@@ -32,9 +32,10 @@ Public Class GalaxyTRACKHostClient
         ' Me is the callback instance, so host notices arrive on the Implements methods below.
         mPipefactory = New DuplexChannelFactory(Of IGalaxyTRACKHostService)(Me, My.Resources.strGTLocalPipe)
         mPipeProxy = mPipefactory.CreateChannel
-        ' Monitor the proxy open and close events
+        ' Monitor the proxy open and close events; a faulted channel raises Faulted, not Closed
         AddHandler DirectCast(mPipeProxy, IClientChannel).Opened, AddressOf ProxyOpenedHandler
         AddHandler DirectCast(mPipeProxy, IClientChannel).Closed, AddressOf ProxyClosedHandler
+        AddHandler DirectCast(mPipeProxy, IClientChannel).Faulted, AddressOf ProxyClosedHandler
         ' Open the connection
         Try
             DirectCast(mPipeProxy, IClientChannel).Open()
@@ -64,9 +65,11 @@ Public Class GalaxyTRACKHostClient
         Dim PipeProxy = TryCast(sender, IClientChannel)
         If PipeProxy IsNot Nothing Then
             RemoveHandler PipeProxy.Closed, AddressOf ProxyClosedHandler
+            RemoveHandler PipeProxy.Faulted, AddressOf ProxyClosedHandler
             RemoveHandler PipeProxy.Opened, AddressOf ProxyOpenedHandler
             PipeProxy = Nothing
         End If
+        If mPipefactory IsNot Nothing Then mPipefactory.Abort()
         mPipefactory = Nothing
         ' Restart the connection timer
         mConnectionTimer.Start()

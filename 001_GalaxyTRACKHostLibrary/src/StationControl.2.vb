@@ -32,7 +32,7 @@ Public Class StationControl
     Public Sub New(ByVal StnConfig As StationMaster, ByVal DataQueue As BlockingQueue(Of Object))
         mStnConfig = StnConfig
         mDataQueue = DataQueue
-        mName = "Station[" & StnConfig.Name
+        mName = "Station[" & StnConfig.Name & "]"
 
         ' Starts offline so the first status reporting IsOnLine True counts as a change and raises
         ' an event.
@@ -157,9 +157,12 @@ Public Class StationControl
     Protected Sub mStnComm_ConnectionClosed()
         Dim Status As New StationStatus
 
-        Status.Copy(mStnStatus)
-        Status.IsOnLine = False
-        OnStationStatusUpdate(Status)
+        ' Held with the update below, so a status set by a caller meanwhile is not overwritten.
+        SyncLock mStnStatus
+            Status.Copy(mStnStatus)
+            Status.IsOnLine = False
+            OnStationStatusUpdate(Status)
+        End SyncLock
 
     End Sub
     Protected Sub ProcessWsAction(Act As WsAction)
@@ -171,15 +174,18 @@ Public Class StationControl
 
         If NewStnStatus Is Nothing Then Exit Sub
 
-        ' Created before the Copy below so it receives the status as it was before this update.
-        StatusEvent = New StationStatusEvent(mStnConfig, mStnStatus, NewStnStatus)
+        ' SetStationStatus calls this from the caller's thread, and the station thread calls it too.
+        SyncLock mStnStatus
+            ' Created before the Copy below so it receives the status as it was before this update.
+            StatusEvent = New StationStatusEvent(mStnConfig, mStnStatus, NewStnStatus)
 
-        ' Copies into the existing object, so a reference taken from Status keeps seeing current
-        ' values.
-        mStnStatus.Copy(NewStnStatus)
-        If StatusEvent.AnyStateChanges Then
-            OnStationStatusChanged(StatusEvent)
-        End If
+            ' Copies into the existing object, so a reference taken from Status keeps seeing current
+            ' values.
+            mStnStatus.Copy(NewStnStatus)
+            If StatusEvent.AnyStateChanges Then
+                OnStationStatusChanged(StatusEvent)
+            End If
+        End SyncLock
     End Sub
     ''' <summary>
     ''' When the station status has changed the status event is queued

@@ -214,18 +214,24 @@ Public Class GalaxyTrackData
                                 ' If no earlier serial is found, or the lookup fails, NextCounter
                                 ' stays 0 and the range starts at the business system's
                                 ' BeginNumber. For example, a stored maximum of 157 gives
-                                ' BeginNumber "158". CStr drops any leading zeros the original
-                                ' digits had.
+                                ' BeginNumber "000158" for a six-digit range: the digits keep
+                                ' their width.
                                 Dim NextCounter As Long = 0
                                 Using SQLConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
                                     If OpenConnection(SQLConn) Then
                                         If GetNextSerialNumber(SQLConn, ShopOrder, StnMsg.SalesOrder, NextCounter) Then
                                             If NextCounter > 0 Then
-                                                BeginNumber = CStr(NextCounter + 1)
+                                                BeginNumber = CStr(NextCounter + 1).PadLeft(EndNumber.Length, "0"c)
                                             End If
                                         End If
                                     End If
                                 End Using
+                                ' A range already used up to its end number has no serials left.
+                                If CULng(BeginNumber) > endCnt Then
+                                    StnMsg.ErrCode = ErrorCode.DatabaseError
+                                    StnMsg.ErrMsg = "End number < Begin number"
+                                    GoTo ExitPoint
+                                End If
                                 AppLogger.LogMsgUncond(LogLevel.Verbose, "NextCounter: {0}, BeginNumber: {1}", _
                                                        NextCounter.ToString, BeginNumber.ToString)
                                 ' On success the reply carries the prefix separately, and BeginSN
@@ -673,10 +679,13 @@ ExitPoint:
         _SQL.ErrMsg = Msg
 
         ' The event fires only on a transition, so repeated failures do not flood subscribers.
-        If _SQL.IsOpen <> IsOpen Then
-            _SQL.IsOpen = IsOpen
-            RaiseEvent DBConnectionStateChange(_SQL)
-        End If
+        ' Requests on other threads set the status too, so the check and the change are locked.
+        SyncLock _SQL
+            If _SQL.IsOpen <> IsOpen Then
+                _SQL.IsOpen = IsOpen
+                RaiseEvent DBConnectionStateChange(_SQL)
+            End If
+        End SyncLock
 
     End Sub
 
@@ -684,10 +693,12 @@ ExitPoint:
 
         _MidalorDB.ErrMsg = Msg
 
-        If _MidalorDB.IsOpen <> IsOpen Then
-            _MidalorDB.IsOpen = IsOpen
-            RaiseEvent DBConnectionStateChange(_MidalorDB)
-        End If
+        SyncLock _MidalorDB
+            If _MidalorDB.IsOpen <> IsOpen Then
+                _MidalorDB.IsOpen = IsOpen
+                RaiseEvent DBConnectionStateChange(_MidalorDB)
+            End If
+        End SyncLock
 
     End Sub
 

@@ -76,7 +76,7 @@ Public Class GalaxyTrackHostService
             For Each s In _EventSubscribers
                 Try
                     s.StationChanged(e, p)
-                Catch ex As CommunicationException
+                Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
                     AppLogger.LogMsg(LogLevel.Warning, "Host Service - OnStationChanged exception. " & ex.Message & ex.StackTrace)
                     RemoveList.Add(s)
                 End Try
@@ -100,17 +100,15 @@ Public Class GalaxyTrackHostService
 
     Private Sub AddSubscriber(ByVal e As IGalaxyTrackHostServiceEvents)
         SyncLock _EventSubscribers
-            ' Nothing is ignored, but duplicates are kept: two Subscribe calls add two entries and
-            ' get two notifications.
-            If e IsNot Nothing Then _EventSubscribers.Add(e)
+            ' Nothing is ignored, and so is a second Subscribe of the same client.
+            If e IsNot Nothing AndAlso Not _EventSubscribers.Contains(e) Then _EventSubscribers.Add(e)
         End SyncLock
     End Sub
 
     Private Shared Sub RemoveSubscriber(ByVal e As IGalaxyTrackHostServiceEvents)
         SyncLock _EventSubscribers
             Try
-                ' List.Remove deletes only the first match, so one Unsubscribe leaves any
-                ' duplicate entry in place.
+                ' AddSubscriber keeps no duplicates, so one Remove takes the client out.
                 _EventSubscribers.Remove(e)
             Catch ex As Exception
             End Try

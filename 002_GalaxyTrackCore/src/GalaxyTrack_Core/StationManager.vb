@@ -35,7 +35,9 @@ Public Class StationManager
         ' A new list is returned, so callers can change it without touching the manager's list.
         ' The StationInfo items are the same objects the manager updates.
         Dim list = New List(Of StationInfo)
-        list.AddRange(mStnInfoList)
+        SyncLock (mStnInfoList)
+            list.AddRange(mStnInfoList)
+        End SyncLock
         Return list
     End Function
 
@@ -150,6 +152,7 @@ Public Class StationManager
         RemoveHandler GalaxyTrackData.ClientStatusUpdate, AddressOf ClientStatusChanged
         RemoveHandler GalaxyTrackData.ClientTransactionReceived, AddressOf ClientTransactionReceived
         RemoveHandler GalaxyTrackData.ClientConnectionChanged, AddressOf ClientLoggedOnOff
+        If mCheckForIdleStationsTimer IsNot Nothing Then mCheckForIdleStationsTimer.Dispose()
 
         CloseAllStations()
         RemoveAllStations()
@@ -223,7 +226,7 @@ Public Class StationManager
                         If (stnMast.IPAddress = stnInfo.StnMaster.IPAddress) Then
                             ' The existing StationInfo keeps its own master object, and only the
                             ' name, description and alias are copied into it.
-                            If Not (stnMast Is stnInfo.StnMaster) Then
+                            If stnMast <> stnInfo.StnMaster Then
                                 ' update the station info object
                                 stnInfo.StnMaster.Name = stnMast.Name
                                 stnInfo.StnMaster.Description = stnMast.Description
@@ -231,8 +234,6 @@ Public Class StationManager
                                 ' Notify the listeners on the station changed event about the station update
                                 RaiseEvent StationChanged(StationEventType.InfoUpdate, stnInfo)
                             End If
-                            '  Notify the listeners on the station changed event about the station update
-                            RaiseEvent StationChanged(StationEventType.InfoUpdate, stnInfo)
                             fExists = True
                             ' The first IP match wins.
                             Exit For
