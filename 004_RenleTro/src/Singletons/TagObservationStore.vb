@@ -159,10 +159,11 @@ Friend NotInheritable Class TagObservationStore
             names = Nothing
             Try
                 names = RenleTro.Collections.GetStringList
-                Dim dr As IDataReader = Me.GetTable(StringTable.ReadPrefixedString(8605))
-                Do While dr.Read()
-                    names.Add(Sql.UnPack(dr(StringTable.ReadPrefixedString(8702)), "", ResourceBlob.ReadInt32(3980) <> 0))
-                Loop
+                Using dr As IDataReader = Me.GetTable(StringTable.ReadPrefixedString(8605))
+                    Do While dr.Read()
+                        names.Add(Sql.UnPack(dr(StringTable.ReadPrefixedString(8702)), "", ResourceBlob.ReadInt32(3980) <> 0))
+                    Loop
+                End Using
                 Return True
             Catch ex As Exception
                 Log(LogLevel.Error, StringTable.ReadPrefixedString(13254), ex)
@@ -209,6 +210,8 @@ Friend NotInheritable Class TagObservationStore
                         End Try
                     End If
                 Next
+            Else
+                result = False
             End If
 
             Return result

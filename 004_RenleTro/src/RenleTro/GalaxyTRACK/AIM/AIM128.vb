@@ -403,10 +403,10 @@ Namespace RenleTro.GalaxyTRACK.AIM
     ''' </summary>
     Public Property ProcessCode() As Byte
       Get
-        Return CByte(GetBits("ProcessCode", 7, 6, MinProcessCode, MaxProcessCode))
+        Return CByte(GetBits("ProcessCode", 8, 6, MinProcessCode, MaxProcessCode))
       End Get
       Set(ByVal value As Byte)
-        SetBits("ProcessCode", 7, 6, MinProcessCode, MaxProcessCode, value)
+        SetBits("ProcessCode", 8, 6, MinProcessCode, MaxProcessCode, value)
       End Set
     End Property
 
@@ -440,7 +440,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
     ''' </summary>
     Public Overloads Property Reserved_2() As UShort
       Get
-        Return CByte(GetBits("Reserved_2", 88, 9, 0, 511))
+        Return CUShort(GetBits("Reserved_2", 88, 9, 0, 511))
       End Get
       Set(ByVal value As UShort)
         SetBits("Reserved_2", 88, 9, 0, 511, value)
@@ -543,9 +543,10 @@ Namespace RenleTro.GalaxyTRACK.AIM
     End Property
 
     Public Overrides Function GetEncodingString() As String
-      ' FilterValue is written as its enum name, for example SingleItem, not as its number.
-      Return String.Format("urn:epc:tag:aim-98:{0}.{1}.{2}",
-                           FilterValue, ItemData, UniqueData)
+      ' FilterValue is written as its number and MfrDate in MfrDateFormat, as the URI pattern
+      ' requires.
+      Return String.Format(UriRegexPatternPrefix & "{0:d}.{1}.{2}.{3}.{4:" & MfrDateFormat & "}.{5}",
+                           FilterValue, ItemData, PlantCode, StationId, MfrDate, SerialNumber)
     End Function
 
     Public Function GetDisplayString() As String
@@ -581,7 +582,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
       ValueIsOK = ValidateBits("Reserved_1", 0, 8, 0, 255)
 
       ' Check the process code
-      If ValueIsOK Then ValueIsOK = ValidateBits("ProcessCode", 7, 6, MinProcessCode, MaxProcessCode)
+      If ValueIsOK Then ValueIsOK = ValidateBits("ProcessCode", 8, 6, MinProcessCode, MaxProcessCode)
 
       ' Check the paint count
       If ValueIsOK Then ValueIsOK = ValidateBits("PaintCount", 34, 5, MinPaintCount, MaxPaintCount)
@@ -696,14 +697,14 @@ Namespace RenleTro.GalaxyTRACK.AIM
     End Function
 
     Public Shared Function ParseTagEncodingURI(ByVal Uri As String) As AIM128
-      ' Input containing "://" gets "AIM-128:" prepended before it is matched.
-      If Uri.ContainsIgnoreCase("://") Then
-        Uri = String.Concat(EncodingScheme & ":", Uri)
+      ' The short form "aim-128:body" gets "urn:mellelio:tag:" prepended before it is matched.
+      If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then
+        Uri = String.Concat(UriMelleLioTagTypePrefix, Uri)
       End If
       Dim Tag As AIM128
 
       ' Parse the string to extract the fields
-      If Regex.Match(Uri, UriRegexPatternTagShort).Success Then
+      If Regex.Match(Uri, UriRegexPatternTag).Success Then
         ' Split the tag body into its fields
         Dim TagType() = Uri.Split(New Char() {":"c})(4).Split(New Char() {"."c})
         ' The regex has already limited each numeric text to its field's range, so these
@@ -726,7 +727,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
           Throw ex
         End Try
       Else
-        ' Also thrown for input that was prefixed above but still fails to match.
+        ' Thrown for input that matches neither the full nor the short form.
         Throw New EPCTagURIInvalidException(EncodingScheme, Uri)
       End If
 
@@ -782,12 +783,13 @@ Namespace RenleTro.GalaxyTRACK.AIM
       Dim FilterValue As Byte = Gen2PCToProtocolControl(Gen2PC)
       Try
         ' Trial cast
+        ValidateFilterValue(CType(FilterValue, FilterValues))
         FilterValueToAFI(FilterValue)
 
         ' Passed all tests
         Return True
       Catch ex As Exception
-        ' Any exception from FilterValueToAFI counts as an invalid PC.
+        ' Any exception from ValidateFilterValue or FilterValueToAFI counts as an invalid PC.
         Return False
       End Try
     End Function

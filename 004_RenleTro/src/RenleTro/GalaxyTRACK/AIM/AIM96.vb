@@ -325,14 +325,14 @@ Namespace RenleTro.GalaxyTRACK.AIM
         End Property
 
         ''' <summary>
-        ''' 17-bits. Manufacturing date.
+        ''' 16-bits. Manufacturing date.
         ''' </summary>
-        Public Property MfrDate As Date '17-bits (15 primary and 2 auxillary for 31 value)
+        Public Property MfrDate As Date '16-bits (7-bit year and 9-bit day of year)
             Get
-                Return GetDate("MfrDate", 66, 17, AddressOf DecodeMfrDate)
+                Return GetDate("MfrDate", 66, 16, AddressOf DecodeMfrDate)
             End Get
             Set(ByVal value As Date)
-                SetDate("MfrDate", 66, 17, AddressOf EncodeMfrDate, value)
+                SetDate("MfrDate", 66, 16, AddressOf EncodeMfrDate, value)
             End Set
         End Property
 
@@ -363,10 +363,10 @@ Namespace RenleTro.GalaxyTRACK.AIM
         Public Property SerialNumber As UInt16 '14-bits
             Get
                 ' Fourteen bits hold 0-16383. 0 is rejected by MinSerialNumber.
-                Return CUShort(GetUnsignedValue("SerialNumber", 80, 14, MinSerialNumber, MaxSerialNumber))
+                Return CUShort(GetUnsignedValue("SerialNumber", 82, 14, MinSerialNumber, MaxSerialNumber))
             End Get
             Set(ByVal value As UInt16)
-                SetUnsignedValue("SerialNumber", 80, 14, MinSerialNumber, MaxSerialNumber, value)
+                SetUnsignedValue("SerialNumber", 82, 14, MinSerialNumber, MaxSerialNumber, value)
             End Set
         End Property
 
@@ -489,9 +489,9 @@ Namespace RenleTro.GalaxyTRACK.AIM
             '... Station Id range 1-31
             ret = ret AndAlso IsUnsignedValueInRange("StationId", 61, 5, MinStationId, MaxStationId)
             '... Mfr. Date must be valid
-            ret = ret AndAlso IsMfrDateValid(CUShort(GetUnsignedValue("MfrDate", 66, 17)))
+            ret = ret AndAlso IsMfrDateValid(CUShort(GetUnsignedValue("MfrDate", 66, 16)))
             '... Serial number range 1-16383
-            ret = ret AndAlso IsUnsignedValueInRange("SerialNumber", 80, 14, MinSerialNumber, MaxSerialNumber)
+            ret = ret AndAlso IsUnsignedValueInRange("SerialNumber", 82, 14, MinSerialNumber, MaxSerialNumber)
             Return ret
         End Function
 
@@ -505,12 +505,12 @@ Namespace RenleTro.GalaxyTRACK.AIM
             '... Check for case of data array null or Gen2 PC only
             If Data Is Nothing Then
                 Return Nothing
-            ElseIf Data.Length <> AIM96.NumBits \ 16 Then
+            ElseIf Data.Length <> (AIM96.NumBits \ 16) + 1 Then
                 Return Nothing
             Else
                 Dim Gen2PC As UInt16 = Data(0)
-                ' The five words after the PC.
-                Dim EPCData() As UInt16 = ArrayEx.GetSubset(Data, 1, 5)
+                ' The six words after the PC.
+                Dim EPCData() As UInt16 = ArrayEx.GetSubset(Data, 1, 6)
                 '... Create via TryConvertTagEPCEncoding method
                 RetVal = TryConvertTagDataToAIM96(Gen2PC, EPCData)
             End If
@@ -528,7 +528,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
             '' our casting once here and can return nothing on failure,
             If EPCData Is Nothing Then
                 Return Nothing
-            ElseIf EPCData.Length <> (AIM96.NumBits \ 16) - 1 Then '... -1 for PC...returning only the EPC Data portion
+            ElseIf EPCData.Length <> (AIM96.NumBits \ 16) Then '... the EPC Data portion only, without the PC
                 Return Nothing
             Else
                 ' TryCast gives Nothing when the data decodes to a different encoding scheme.
@@ -726,9 +726,10 @@ Namespace RenleTro.GalaxyTRACK.AIM
             Else
                 '... SUccessfully tested protocol control bits and uii size flag. Now test for valid filter value
                 Dim FilterValue As Byte = EPCEncoding.GetGen2PCFilterValue(Gen2PC)
-                '... Test its validity by attempting conversion. Function throws exception if illegal
+                '... Test its validity by attempting conversion. ValidateFilterValue throws exception if illegal
                 Try
                     Dim FilterType As FilterValues = CType(FilterValue, FilterValues)
+                    ValidateFilterValue(FilterType)
                 Catch ex As Exception
                     Logging.Log.Logger.LogException(ex)
                     Return False
@@ -804,15 +805,15 @@ Namespace RenleTro.GalaxyTRACK.AIM
                     MinMfrDate, MaxMfrDate)
             End If
 
-            '... First two bits
+            '... Top seven bits
             Dim YearPart As Integer = MfrDate.Year - AIM96.MinMfrDate.Year
 
-            ' -- Rest of bits
+            ' -- Low nine bits
             Dim DayPart As Integer = MfrDate.DayOfYear
 
             ' Year offset above the day bits, day of year below. For example, 2014-03-01 gives 0
-            ' << 15 Or 60 = 60, and 2015-01-01 gives 1 << 15 Or 1 = 32769 (0x8001).
-            Return CUShort((YearPart << 15) Or DayPart)
+            ' << 9 Or 60 = 60, and 2015-01-01 gives 1 << 9 Or 1 = 513 (0x201).
+            Return CUShort((YearPart << 9) Or DayPart)
         End Function
 
         ''' <summary>
@@ -820,15 +821,15 @@ Namespace RenleTro.GalaxyTRACK.AIM
         ''' </summary>
         ''' <param name="EncodedMfrDate">The encoded manufacturing date.</param>
         Protected Shared Function DecodeMfrDate(ByVal EncodedMfrDate As UInt16) As Date
-            ' Only the low 15 bits hold the day of year; the bits above them give the year offset
-            ' from MinMfrDate. For example, 0x8001 decodes to year 2015, day 1, which is
+            ' Only the low 9 bits hold the day of year; the 7 bits above them give the year offset
+            ' from MinMfrDate. For example, 0x201 decodes to year 2015, day 1, which is
             ' 2015-01-01.
-            Dim YearPart As Integer = CUShort(EncodedMfrDate >> 15)
+            Dim YearPart As Integer = CUShort(EncodedMfrDate >> 9)
             Dim IntYear As Integer = AIM96.MinMfrDate.Year + YearPart
-            Dim IntDayOfYear As Integer = EncodedMfrDate And &H7FFF
-            ' 366 is allowed only in leap years. For example, day 366 with year 2014 throws, while
-            ' day 366 in 2016 is December 31.
-            If IntDayOfYear > CInt(IIf(Date.IsLeapYear(IntYear), 366, 365)) Then
+            Dim IntDayOfYear As Integer = EncodedMfrDate And &H1FF
+            ' Day 0 is rejected, and 366 is allowed only in leap years. For example, day 366 with
+            ' year 2014 throws, while day 366 in 2016 is December 31.
+            If IntDayOfYear < 1 OrElse IntDayOfYear > CInt(IIf(Date.IsLeapYear(IntYear), 366, 365)) Then
                 Throw New EPCFieldInvalidException(EncodingScheme, "EncodedMfrDate", EncodedMfrDate,
                     "Day of year out of range for year part.")
             End If

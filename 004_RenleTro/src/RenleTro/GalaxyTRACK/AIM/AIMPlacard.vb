@@ -128,7 +128,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
 
         Public Overrides Function GetEncodingString() As String
 
-            Return String.Format("urn:epc:tag:aim-placard:{0}.{1}.{2}", Me.HeaderCode, Me.SubHeaderCode, Me.ColorCode)
+            Return String.Format(UriRegexPatternPrefix & "{0}.{1}.{2}", Me.HeaderCode, Me.SubHeaderCode, Me.ColorCode)
 
         End Function
 
@@ -314,10 +314,10 @@ Namespace RenleTro.GalaxyTRACK.AIM
         End Sub
 
         Protected Friend Sub New(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16)
-            ' Any PC whose most significant byte is not 4 is rejected with ArgumentException
-            ' before any data is read.
-            Dim Part As Byte = MSByte.GetMSByte(Gen2PC)
-            If Part <> 4 Then Throw New ArgumentException(String.Format("The partition number of the Gen2PC must equal 4, not {1}. Invalid partition number: {0}.", Gen2PC, Part), "Gen2PC")
+            ' Data whose header code (the most significant byte of the first EPC word) is not 4
+            ' is rejected with ArgumentException before the tag is initialized.
+            Dim Part As Byte = MSByte.GetMSByte(EPCData(0))
+            If Part <> 4 Then Throw New ArgumentException(String.Format("The header code of the EPC data must equal 4, not {1}. Gen2PC: {0}.", Gen2PC, Part), "EPCData")
             Me.Initialize(96, Gen2PC, EPCData)
         End Sub
 

@@ -465,6 +465,7 @@ Public Class DatabaseLookup
 
             Dim HsCmd1 As IDbCommand = Connection.CreateCommand
             HsCmd1.CommandText = "getHookRecords"
+            HsCmd1.CommandType = CommandType.StoredProcedure
 
             If TypeOf Connection Is SqlServerCe.SqlCeConnection Then
                 HsCmd1.Parameters.Add(CreateSqlCeParameter("@DateFrom", StartTime, True))
@@ -782,10 +783,11 @@ Public Class DatabaseLookup
             ' information_schema.tables is answered by both SQL Server and SQL Server Compact, so
             ' this works on either connection. An empty database returns True with an empty list.
             Cmd.CommandText = "SELECT TABLE_NAME FROM information_schema.tables"
-            Dim Reader As IDataReader = Cmd.ExecuteReader
-            While Reader.Read
-                TableNames.Add(ConvertToString(Reader(0).ToString, "", True))
-            End While
+            Using Reader As IDataReader = Cmd.ExecuteReader
+                While Reader.Read
+                    TableNames.Add(ConvertToString(Reader(0).ToString, "", True))
+                End While
+            End Using
 
             Return True
         Catch ex As Exception
@@ -859,6 +861,7 @@ Public Class DatabaseLookup
                 End If
             Next
         End If
+        LocalDB.Close()
     End Function
 
     ''' <summary>

@@ -242,11 +242,11 @@ Public Class HostControl
     End Function
 
     Public Function LogHookObservation(ByVal HookObs As HookObservation) As Boolean
-        If Not m_TagObsBlockingQueue.IsShut Then
+        If Not m_HookObsBlockingQueue.IsShut Then
             m_HookObsBlockingQueue.Enqueue(HookObs)
             Return True
         Else
-            Logger.LogMessage(Logger.LogLevel.WarnLevel, String.Format("Queue is shut [{0}]", m_TagObsBlockingQueue.Count.ToString()))
+            Logger.LogMessage(Logger.LogLevel.WarnLevel, String.Format("Queue is shut [{0}]", m_HookObsBlockingQueue.Count.ToString()))
             Return False
         End If
     End Function
@@ -286,7 +286,7 @@ Public Class HostControl
                 ' stays set until this block resets it on the following pass.
                 If m_evtSetAppDomainParmsCalled.WaitOne(0, False) Then
                     Dim ret As Boolean = m_evtSetAppDomainParmsCalled.Reset()
-                    RaiseEvent ConnectionStatusChanged(Me, True)
+                    RaiseEvent ConnectionStatusChanged(Me, StationWasConnected)
 
                     If IsDebuggerPresent Then
                         Dim StnRply As StationReply = m_StationControl.GetStationDetails()
@@ -391,6 +391,13 @@ Public Class HostControl
 
                     End If
 
+                    ' Live hook readings are sent while connected, until the queue is empty or a
+                    ' send fails. Peek before Dequeue keeps a reading whose send fails.
+                    Do While Not m_HookObsBlockingQueue.IsEmpty AndAlso _
+                             m_StationControl.SubmitHookObservation(m_HookObsBlockingQueue.Peek())
+                        Dim HookObsSent As HookObservation = m_HookObsBlockingQueue.Dequeue()
+                    Loop
+
                 ElseIf Not m_TagObsBlockingQueue.IsEmpty Then
 
                     ' While disconnected, one queued reading per pass is moved to the local store.
@@ -480,6 +487,11 @@ Public Class HostControl
         If m_StationControl.LastCallSucceeded Then
             Dim LastStnRply As StationReply = m_StationControl.GetStationDetails()
         End If
+
+        ' Readings still queued are moved to the local store, which sends them after the next start.
+        Do While Not m_TagObsBlockingQueue.IsEmpty
+            m_TagBuffer.AddObservation(m_TagObsBlockingQueue.Dequeue())
+        Loop
 
         m_TagBuffer.Refresh()
 

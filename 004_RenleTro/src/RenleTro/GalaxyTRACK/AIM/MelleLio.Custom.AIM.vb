@@ -100,11 +100,11 @@ Namespace RenleTro.GalaxyTRACK.AIM
         Protected Friend Sub New(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16)
             MyBase.New(AIMHook.NumBits, Gen2PC, EPCData)
 
-            ' Bits 10-15 of the PC hold the header, and only 4 is accepted. The base constructor
-            ' has already taken the data when this check runs.
-            Dim HeaderCode As Byte = CByte((Gen2PC >> 10) And &H3F)
+            ' The header code is read from the tag data, and only 4 is accepted. The base
+            ' constructor has already taken the data when this check runs.
+            Dim HeaderCode As Byte = Me.HeaderCode
             If HeaderCode <> AIMHook.MinHeaderValue Then
-                Throw New ArgumentException($"GEN2PC [{ Gen2PC }]: Header Code [ { HeaderCode } ] does not refer to a AIM-Hook Tag", NameOf(Gen2PC))
+                Throw New ArgumentException($"GEN2PC [{ Gen2PC }]: Header Code [ { HeaderCode } ] does not refer to a AIM-Hook Tag", NameOf(EPCData))
             End If
         End Sub
 

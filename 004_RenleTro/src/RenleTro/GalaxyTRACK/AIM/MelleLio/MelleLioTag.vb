@@ -125,8 +125,8 @@ Public MustInherit Class MelleLioTag
             If (mEPCData.Length < 8) Then
                 Throw New InvalidOperationException(E_EpcNotInitialized)
             Else
-                ' The subheader is the low byte of word 5.
-                Return CByte(mEPCData(5) And &HFFUS)
+                ' The subheader is the low byte of word 4, below the header.
+                Return CByte(mEPCData(4) And &HFFUS)
             End If
         End Get
     End Property
@@ -171,7 +171,7 @@ Public MustInherit Class MelleLioTag
         ' checked after a header mismatch.
         If (hdr <> ExpectedHeaderByte) Then _
             Throw ThrowException("Array Contents", "EPCData", "Unexpected Header Byte value: {0}, expected {1}", hdr, ExpectedHeaderByte)
-        Dim subHdr As Byte = EPCData(5) And &HFFUS
+        Dim subHdr As Byte = EPCData(4) And &HFFUS
         If (subHdr <> ExpectedSubHeaderByte) Then _
             Throw ThrowException("Array Contents", "EPCData", "Unexpected SubHeader Byte value: {0}, expected {1}", subHdr, ExpectedSubHeaderByte)
     End Sub
