@@ -941,9 +941,9 @@ Namespace RenleTro.GalaxyTRACK.AIM
       Dim Year As Integer = MinMfrDate.Year + YearBits
       Dim DayOfYear As Integer = EncodedMfrDate And 511
 
-      ' Day 366 passes only when the decoded year is a leap year, because it is compared against
-      ' that year's own 31 December.
-      If DayOfYear > New Date(Year, 12, 31).DayOfYear Then
+      ' Day 0 is rejected, and day 366 passes only when the decoded year is a leap year, because it
+      ' is compared against that year's own 31 December.
+      If DayOfYear < 1 OrElse DayOfYear > New Date(Year, 12, 31).DayOfYear Then
         Throw New EPCFieldInvalidException(EncodingScheme, "MfrDate", EncodedMfrDate, "Out of range mfr date.")
       End If
 
