@@ -11,6 +11,7 @@ Imports Mono.Data.Sqlite
 Namespace System.Data.SqlServerCe
 
     Public Class SqlCeEngine
+        Implements IDisposable
         Private ReadOnly mConnectionString As String
 
         Public Sub New(ByVal ConnectionString As String)
@@ -22,6 +23,10 @@ Namespace System.Data.SqlServerCe
             Dim DbPath As String = DataSource(mConnectionString)
             If File.Exists(DbPath) Then Throw New IOException(String.Format("The database file {0} already exists.", DbPath))
             SqliteConnection.CreateFile(DbPath)
+        End Sub
+
+        ''' <summary>Holds nothing to release here; SQL CE's engine does.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
         Friend Shared Function DataSource(ByVal ConnectionString As String) As String

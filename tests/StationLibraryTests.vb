@@ -61,12 +61,15 @@ Public Class StationLibraryTests
 
     ''' <summary>
     ''' Job 10, the MIDALOR-96 URI grammar the tag factory parses with: a URI it accepts (long or
-    ''' short form, scheme in any case) reaches the tag's constructor and so the licence check; one
-    ''' it rejects ends at EPCUriInvalidException before any tag is made.
+    ''' short form, scheme in any case, a prefix holding a period or colon) reaches the tag's
+    ''' constructor and so the licence check; one it rejects ends at EPCUriInvalidException before
+    ''' any tag is made.
     ''' </summary>
     <Theory>
     <InlineData("urn:mellelio:tag:midalor-96:0.ABC.000042", True)>
     <InlineData("MIDALOR-96:2.A.999999", True)>
+    <InlineData("urn:mellelio:tag:midalor-96:0.A.B.000042", True)>
+    <InlineData("midalor-96:1.A:B.000042", True)>
     <InlineData("urn:mellelio:tag:midalor-96:4.ABC.000042", False)>
     <InlineData("urn:mellelio:tag:midalor-96:0.ABCD.000042", False)>
     <InlineData("urn:mellelio:tag:midalor-96:0.ABC.000000", False)>
@@ -79,6 +82,17 @@ Public Class StationLibraryTests
         Else
             Assert.Throws(Of EPCUriInvalidException)(Sub() MIDALOR96.ParseTagEncodingURI(uri))
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Job 10: a MIDALOR-96 protocol control word is valid only with the AFIs that the tag's
+    ''' constructor and factory take (8 to 10, filter values 0 to 2).
+    ''' </summary>
+    <Fact>
+    Public Sub Midalor96Gen2PC_IsValidOnlyWithTheAFIsTheTagTakes()
+        For afi As Integer = 0 To 255
+            Assert.Equal(afi >= 8 AndAlso afi <= 10, MIDALOR96.IsValidGen2PC(Functions.EncodeProtocolControl(6, True, CByte(afi))))
+        Next
     End Sub
 
     ''' <summary>

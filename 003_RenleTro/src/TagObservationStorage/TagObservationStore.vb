@@ -59,10 +59,11 @@ Namespace TagObservationStorage
                     tableNames = New List(Of String)
                     ' System tables are excluded so that only user tables are compared against
                     ' ColumnsAndTypeTSQL.
-                    Dim reader As IDataReader = ExecuteQuery("SELECT * FROM information_schema.Tables WHERE TABLE_TYPE != 'SYSTEM_TABLE'")
-                    While reader.Read()
-                        tableNames.Add(GetStringValue(reader("TABLE_NAME"), "", True))
-                    End While
+                    Using reader As IDataReader = ExecuteQuery("SELECT * FROM information_schema.Tables WHERE TABLE_TYPE != 'SYSTEM_TABLE'")
+                        While reader.Read()
+                            tableNames.Add(GetStringValue(reader("TABLE_NAME"), "", True))
+                        End While
+                    End Using
                     Return True
                 Catch ex As Exception
                     AppLogger.LogMsg(LogLevel.Error, "Unable to retrieve table names from the database: {0}", ex)
@@ -78,10 +79,11 @@ Namespace TagObservationStorage
                 versions = Nothing
                 Try
                     versions = New List(Of String)
-                    Dim reader As IDataReader = ExecuteQuery(String.Format("SELECT CompVersion FROM DBVersionMidalor WHERE ComponentName = {0}", AsValueString(componentName, 128, False)))
-                    While reader.Read()
-                        versions.Add(GetStringValue(reader("CompVersion"), "", True))
-                    End While
+                    Using reader As IDataReader = ExecuteQuery(String.Format("SELECT CompVersion FROM DBVersionMidalor WHERE ComponentName = {0}", AsValueString(componentName, 128, False)))
+                        While reader.Read()
+                            versions.Add(GetStringValue(reader("CompVersion"), "", True))
+                        End While
+                    End Using
                     Return True
                 Catch ex As Exception
                     AppLogger.LogMsg(LogLevel.Error, "Unable to retrieve DB version from the database: {0}", ex)
@@ -98,6 +100,7 @@ Namespace TagObservationStorage
                 Dim bReturn As Boolean = False
                 Dim tableNames As List(Of String) = Nothing
                 If LoadTableNames(tableNames) Then
+                    bReturn = True
 
                     ' Only tables that information_schema does not already list are created, so
                     ' existing tables are left as they are.
@@ -130,8 +133,9 @@ Namespace TagObservationStorage
 
                     ' SqlCeEngine.CreateDatabase fails if the file already exists, so callers
                     ' check DatabaseFileExists first.
-                    Dim crdb As New SqlCeEngine(connectionString)
-                    crdb.CreateDatabase()
+                    Using crdb As New SqlCeEngine(connectionString)
+                        crdb.CreateDatabase()
+                    End Using
 
                     Dim sqlCE As New SqlCeConnection(connectionString)
                     sqlCE.Open()

@@ -551,10 +551,14 @@ Partial Public Class HostControl
                         Case System.Threading.WaitHandle.WaitTimeout
                             ' TIMEOUTS: refresh the station status on the host
                             If currentConnectionState Then
-                                mLastStationStatus.UpTime = UpTime
-                                If Not mClient.SetStationStatus(mLastStationStatus) Then
-                                    currentConnectionState = False
-                                End If
+                                ' Under the same lock as SetStationStatus, so no half-updated
+                                ' status is sent.
+                                SyncLock mLastReportedStatus
+                                    mLastStationStatus.UpTime = UpTime
+                                    If Not mClient.SetStationStatus(mLastStationStatus) Then
+                                        currentConnectionState = False
+                                    End If
+                                End SyncLock
                             End If
 
                         Case Else

@@ -28,12 +28,15 @@ Partial Public Class MIDALOR96A
 
   Public Const UriRegexPatternPrefix As String = "urn:mellelio:tag:midalor-96a:"
   Private Const DecimalDigit As String = "[0-3]"
-  Private Const TwoDigit As String = "([1-9]|1[0-4])"
+  Private Const TwoDigit As String = "(1[0-4]|[1-9])"
   Private Const VisibleASCII As String = "[\x20-\x7E]{0,6}"
   Private Const Num55Digits As String = "[0-9]{1,14}"
-  Public Const UriRegexPatternTagBody As String = DecimalDigit & "\." & _
-                                                  TwoDigit & VisibleASCII & "\." & _
-                                                  Num55Digits
+  ''' <summary>
+  ''' Its groups are the filter, the significant digits, the serial-number prefix and the number.
+  ''' </summary>
+  Public Const UriRegexPatternTagBody As String = "(" & DecimalDigit & ")\." & _
+                                                  TwoDigit & "(" & VisibleASCII & ")\." & _
+                                                  "(" & Num55Digits & ")"
   ''' <summary>
   ''' The prefix is matched case-insensitively and the body case-sensitively. For example,
   ''' "URN:MELLELIO:TAG:MIDALOR-96A:2.5AB.42" matches.
@@ -162,7 +165,8 @@ Partial Public Class MIDALOR96A
 #Region "public methods"
 
   Public Overrides Function GetEncodingString() As String
-    Return String.Format("{0:d}.{1}.{2}", FilterValue, SignificantDigits, SerialNumber)
+    ' Filter, significant digits with the prefix, then the number, e.g. 0.5AB.00042.
+    Return String.Format("{0:d}.{1}{2}", FilterValue, SignificantDigits, SerialNumber)
   End Function
 
   Public Function GetDisplayString() As String
@@ -274,8 +278,7 @@ Partial Public Class MIDALOR96A
   Public Shared Function ParseTagEncodingURI(ByVal Uri As String) As MIDALOR96A
     'If the value is just a suffix of "midalor-96a:...." 
     '   then prepend the omitted "urn:mellelio:tag:" prefix
-    If Regex.IsMatch(Uri, "^" & UriTagType & ":.*" _
-                     & UriRegexPatternTagBody) Then _
+    If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then _
       Uri = UriMelleLioTagTypePrefix & Uri
 
     Dim Match As Match = Regex.Match(Uri, UriRegexPatternTag)
@@ -283,7 +286,10 @@ Partial Public Class MIDALOR96A
       Throw New EPCUriInvalidException(EncodingScheme, Uri)
     End If
 
-    Dim Fields() As String = Uri.Split(Char.Parse(":"))(4).Split(Char.Parse("."))
+    ' The body has three fields, e.g. 0.5AB.42, and the prefix may itself hold periods and
+    ' colons, so the pattern's groups give the filter, significant digits, prefix and number.
+    Dim Fields() As String = {Match.Groups(1).Value, Match.Groups(2).Value, _
+                              Match.Groups(3).Value, Match.Groups(4).Value}
     Dim aFilter As FilterValues = CType(CType(Fields(0), Byte), FilterValues)
     Dim aMidalorId As Byte = CType(Fields(1), Byte)
     Dim aMidalorIdSuffix As String = Fields(2)
@@ -338,7 +344,9 @@ Partial Public Class MIDALOR96A
     If Not Functions.GetNSIToggleBitFromPC(Gen2PC) Then Return False
     Dim AFI As Byte = Functions.GetAFIFromPC(Gen2PC)
     Try
-      AFIToFilterValue(AFI)
+      ' Only AFI 8 to 10 (bit 3 set, filters 0 to 2) are valid, as in the constructor; the
+      ' conversion itself throws for none.
+      If AFI < 8 OrElse AFIToFilterValue(AFI) > FilterValues.Pallet Then Return False
     Catch ex As Exception
       Return False
     End Try
@@ -350,7 +358,7 @@ Partial Public Class MIDALOR96A
   End Function
 
   Public Shared Function IsSerialDigitsValid(ByVal SNDigits As String) As Boolean
-    Return Regex.IsMatch(SNDigits, DecimalDigit & TwoDigit & VisibleASCII)
+    Return Regex.IsMatch(SNDigits, "^" & Num55Digits & "$")
   End Function
 
   Public Shared Function IsValidSerialNumber(ByVal SerialNumber As String) As Boolean
@@ -453,7 +461,7 @@ Partial Public Class MIDALOR96A
 #Region "internal constructors"
 
   ''' <summary>
-  ''' Creates a tag from its URI fields, e.g. 0, 5, "AB" and 42 for urn:mellelio:tag:midalor-96a:0.5.AB.42
+  ''' Creates a tag from its URI fields, e.g. 0, 5, "AB" and 42 for urn:mellelio:tag:midalor-96a:0.5AB.42
   ''' </summary>
   Public Sub New(ByVal Filter As FilterValues, ByVal SignificantDigits As Byte, _
                  ByVal SerialNumberPrefix As String, ByVal SerialNumberDigits As ULong)

@@ -503,9 +503,11 @@ SerialNumberPattern & "$"
         ' The scheme part matches in any case; the body after the tag type is case-sensitive.
         If Regex.Match(Uri, UriRegexPatternTag).Success() Then
 
-            ' For "urn:mellelio:tag:midalor-96:body" the body is element 4.
-            Dim Array() As String = Uri.Split(":"c)
-            Dim BodyArray() As String = Array(4).Split("."c)
+            ' For "urn:mellelio:tag:midalor-96:body" the body follows the prefix. The serial number
+            ' prefix may itself hold periods and colons, so the fields are taken by position: one
+            ' digit, a period, the prefix, a period and six digits.
+            Dim Body As String = Uri.Substring(UriRegexPatternPrefix.Length)
+            Dim BodyArray() As String = {Body.Substring(0, 1), Body.Substring(2, Body.Length - 9), Body.Substring(Body.Length - 6)}
 
             ' The regex has already limited this to one digit from 0 to 3.
             Dim FilterValue As FilterValues = CByte(BodyArray(0))
@@ -605,8 +607,9 @@ SerialNumberPattern & "$"
             Dim AFI As Byte = GetAFIFromPC(Gen2PC)
 
             Try
-                ' This will throw an exception if the AFI value is not valid
-                AFIToFilterValue(AFI)
+                ' Only AFI 8 to 10 (bit 3 set, filter values 0 to 2) are valid, the same that the
+                ' constructor takes; the conversion itself throws for none.
+                If AFI < 8 OrElse AFIToFilterValue(AFI) > FilterValues.Pallet Then Return False
             Catch
                 Return False
             End Try
@@ -675,7 +678,7 @@ SerialNumberPattern & "$"
                 EncodingScheme, My.Resources.Serial_Number_Prefix, _
                 SNPrefix, 0, MaxSerialPrefixLength)
 
-        ElseIf Not Regex.IsMatch(SNPrefix, SerialNumberPrefixPattern) Then
+        ElseIf Not Regex.IsMatch(SNPrefix, "^" & SerialNumberPrefixPattern & "$") Then
             Throw New EPCFieldInvalidException( _
                 EncodingScheme, My.Resources.Serial_Number_Prefix, _
                 SNPrefix)
