@@ -395,7 +395,7 @@ Public Class HostControl
                     ' send fails. Peek before Dequeue keeps a reading whose send fails.
                     Do While Not m_HookObsBlockingQueue.IsEmpty AndAlso _
                              m_StationControl.SubmitHookObservation(m_HookObsBlockingQueue.Peek())
-                        Dim HookObsSent As HookObservation = m_HookObsBlockingQueue.Dequeue()
+                        m_HookObsBlockingQueue.Dequeue()
                     Loop
 
                 ElseIf Not m_TagObsBlockingQueue.IsEmpty Then
