@@ -23,7 +23,7 @@ Friend NotInheritable Class TagObservationStore
                             "ErrorCode int NULL, " & _
                             "Code1 nvarchar(30) NULL, " & _
                             "IdentKey int IDENTITY(1,1) PRIMARY KEY )"
-    Private Shared SqlParamNames As SortedList(Of String, String)
+    Private Shared TableCreateStatements As SortedList(Of String, String)
 
     Private _DbPath As String
     Private _ConnectionString As String
@@ -42,8 +42,8 @@ Friend NotInheritable Class TagObservationStore
         ' This list is Shared and refilled by each constructor. It maps table name to CREATE
         ' statement, and both CreateSchema and CreateTables read it, so a table added here is
         ' created by both paths.
-        SqlParamNames = New SortedList(Of String, String)
-        SqlParamNames.Add("TagObservationLog", cCreateTableQuery)
+        TableCreateStatements = New SortedList(Of String, String)
+        TableCreateStatements.Add("TagObservationLog", cCreateTableQuery)
 
         _DbPath = IO.Path.Combine(baseFolder, cObsStoreName)
         _ConnectionString = StringTable.ReadPrefixedString(11226) & _DbPath & StringTable.ReadPrefixedString(11251)
@@ -195,7 +195,7 @@ Friend NotInheritable Class TagObservationStore
             End If
 
             If (Me.ReadNames(names)) Then
-                For Each entry As KeyValuePair(Of String, String) In SqlParamNames
+                For Each entry As KeyValuePair(Of String, String) In TableCreateStatements
                     ' Only missing tables are created; an existing table is never altered, so a
                     ' column change in cCreateTableQuery does not reach a store file that already
                     ' has the table.
@@ -240,7 +240,7 @@ Friend NotInheritable Class TagObservationStore
 
         Private Function CreateTables(ByVal connection As SqlCeConnection) As Boolean
             Try
-                For Each statement As String In SqlParamNames.Values
+                For Each statement As String In TableCreateStatements.Values
                     ' Each statement has its own Try, so one failing CREATE does not stop the ones
                     ' after it.
                     Try

@@ -706,18 +706,18 @@ Namespace RenleTro.GalaxyTRACK.AIM
       ' Parse the string to extract the fields
       If Regex.Match(Uri, UriRegexPatternTag).Success Then
         ' Split the tag body into its fields
-        Dim TagType() = Uri.Split(New Char() {":"c})(4).Split(New Char() {"."c})
+        Dim Fields() = Uri.Split(New Char() {":"c})(4).Split(New Char() {"."c})
         ' The regex has already limited each numeric text to its field's range, so these
         ' conversions cannot overflow.
-        Dim FilterValue As FilterValues = CByte(TagType(0))
-        Dim ProcessCode As Byte = CByte(TagType(1))
-        Dim PaintCount As Byte = CByte(TagType(2))
-        Dim PartNumber As String = TagType(3)
-        Dim PlantCode As Byte = CByte(TagType(4))
-        Dim StationId As Byte = CByte(TagType(5))
+        Dim FilterValue As FilterValues = CByte(Fields(0))
+        Dim ProcessCode As Byte = CByte(Fields(1))
+        Dim PaintCount As Byte = CByte(Fields(2))
+        Dim PartNumber As String = Fields(3)
+        Dim PlantCode As Byte = CByte(Fields(4))
+        Dim StationId As Byte = CByte(Fields(5))
         ' Kept as text so the string constructor parses it with MfrDateFormat.
-        Dim MfrDateString As String = TagType(6)
-        Dim SerialNumber As UShort = CUShort(TagType(7))
+        Dim MfrDateString As String = Fields(6)
+        Dim SerialNumber As UShort = CUShort(Fields(7))
 
         Try
           Tag = New AIM128(FilterValue, ProcessCode, PaintCount,

@@ -236,13 +236,13 @@ Namespace RenleTro.GalaxyTRACK.AIM
 
                 'Split the tag body out of the URI, then split its fields.
                 Dim TagBody As String = Uri.Split(":"c)(4)
-                Dim tmpAry() As String = TagBody.Split("."c)
+                Dim Fields() As String = TagBody.Split("."c)
                 ' The regex has already pinned these to 4 and 0, so the string-to-number
                 ' conversions cannot fail.
-                Dim HeaderCode As Byte = tmpAry(0)
-                Dim SubHeaderCode As Byte = tmpAry(1)
+                Dim HeaderCode As Byte = Fields(0)
+                Dim SubHeaderCode As Byte = Fields(1)
                 ' The regex limits this to 1..65535, so the conversion to UInt16 cannot overflow.
-                Dim ColorCode As UInt16 = tmpAry(2)
+                Dim ColorCode As UInt16 = Fields(2)
 
                 Try
 

@@ -105,7 +105,7 @@ Public Class DatabaseLookup
     Const LocalDatabaseName As String = "HostCache.sdf"
     Private HostSqlConnectionString As String
     Private LocalDatabaseExists As Boolean
-    Private LocalSqlConnectionString As String
+    Private LocalDatabaseVersionFile As String
     Private LocalDatabaseFilename As String
     Private LocalDatabaseFullConnectionString As String
 
@@ -133,9 +133,8 @@ Public Class DatabaseLookup
         ' falls back to the local copy.
         Me.HostSqlConnectionString = SetConnectionTimeout(HostSqlConnectionString, 5)
         Me.LocalDatabaseFilename = IO.Path.Combine(LocalDbPath, LocalDatabaseName)
-        ' Despite the field name, this holds the path of the version marker file, which sits in
-        ' the same folder as the .sdf.
-        Me.LocalSqlConnectionString = IO.Path.Combine(LocalDbPath, LocalDatabasePath_Entry)
+        ' The version marker file sits in the same folder as the .sdf.
+        Me.LocalDatabaseVersionFile = IO.Path.Combine(LocalDbPath, LocalDatabasePath_Entry)
 
         Me.LocalDatabaseFullConnectionString = "Data Source=" & Me.LocalDatabaseFilename & ";"
 
@@ -162,8 +161,8 @@ Public Class DatabaseLookup
             Dim Di As DirectoryInfo = Directory.CreateDirectory(DbPath)
         End If
 
-        If File.Exists(Me.LocalSqlConnectionString) Then
-            Using Fs As StreamReader = File.OpenText(LocalSqlConnectionString)
+        If File.Exists(Me.LocalDatabaseVersionFile) Then
+            Using Fs As StreamReader = File.OpenText(LocalDatabaseVersionFile)
                 UpdateDate = Fs.ReadLine
                 ' Only the first line counts. An empty marker file makes ReadLine return Nothing,
                 ' which VB compares as an empty string, so that also forces a rebuild.
@@ -185,7 +184,7 @@ Public Class DatabaseLookup
             args(1) = UpdateDate
             args(2) = LocalDbVer
             Logger.LogEvent(CType(Level, Logger.LogLevel), msg, args)
-            Dim BackupFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(Me.LocalSqlConnectionString), String.Format("HostCache_{0}.bak", UpdateDate))
+            Dim BackupFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(Me.LocalDatabaseVersionFile), String.Format("HostCache_{0}.bak", UpdateDate))
             If File.Exists(Me.LocalDatabaseFilename) Then
                 File.Copy(Me.LocalDatabaseFilename, BackupFile, True)
             End If
@@ -211,7 +210,7 @@ Public Class DatabaseLookup
     ''' Overwrites the marker (append is False) so it holds only LocalDbVer as its single line.
     ''' </summary>
     Private Sub WriteLocalDatabaseVersion()
-        Using Fs As New StreamWriter(Me.LocalSqlConnectionString, False, System.Text.Encoding.UTF8)
+        Using Fs As New StreamWriter(Me.LocalDatabaseVersionFile, False, System.Text.Encoding.UTF8)
             Fs.WriteLine(LocalDbVer)
         End Using
     End Sub
@@ -463,20 +462,20 @@ Public Class DatabaseLookup
                 Connection.Open()
             End If
 
-            Dim HsCmd1 As IDbCommand = Connection.CreateCommand
-            HsCmd1.CommandText = "getHookRecords"
-            HsCmd1.CommandType = CommandType.StoredProcedure
+            Dim Cmd As IDbCommand = Connection.CreateCommand
+            Cmd.CommandText = "getHookRecords"
+            Cmd.CommandType = CommandType.StoredProcedure
 
             If TypeOf Connection Is SqlServerCe.SqlCeConnection Then
-                HsCmd1.Parameters.Add(CreateSqlCeParameter("@DateFrom", StartTime, True))
-                HsCmd1.Parameters.Add(CreateSqlCeParameter("@DateTo", EndTime, True))
+                Cmd.Parameters.Add(CreateSqlCeParameter("@DateFrom", StartTime, True))
+                Cmd.Parameters.Add(CreateSqlCeParameter("@DateTo", EndTime, True))
             Else
-                HsCmd1.Parameters.Add(CreateSqlParameter("@DateFrom", StartTime, True))
-                HsCmd1.Parameters.Add(CreateSqlParameter("@DateTo", EndTime, True))
+                Cmd.Parameters.Add(CreateSqlParameter("@DateFrom", StartTime, True))
+                Cmd.Parameters.Add(CreateSqlParameter("@DateTo", EndTime, True))
             End If
 
             'Execute the SQL Query
-            Using reader As IDataReader = HsCmd1.ExecuteReader
+            Using reader As IDataReader = Cmd.ExecuteReader
                 'Read and postprocess the Data from the Host DB
                 While reader.Read
 
@@ -542,18 +541,18 @@ Public Class DatabaseLookup
                 Connection.Open()
             End If
 
-            Dim HsCmd1 As IDbCommand = Connection.CreateCommand
+            Dim Cmd As IDbCommand = Connection.CreateCommand
 
-            HsCmd1.CommandText = "select * from [PartDetail] where [FromPart] = @FromPart"
+            Cmd.CommandText = "select * from [PartDetail] where [FromPart] = @FromPart"
 
             If TypeOf Connection Is SqlServerCe.SqlCeConnection Then
-                HsCmd1.Parameters.Add(CreateSqlCeParameter("@FromPart", FromPart))
+                Cmd.Parameters.Add(CreateSqlCeParameter("@FromPart", FromPart))
             Else
-                HsCmd1.Parameters.Add(CreateSqlParameter("@FromPart", FromPart))
+                Cmd.Parameters.Add(CreateSqlParameter("@FromPart", FromPart))
             End If
 
             'Execute the SQL Query
-            Using reader As IDataReader = HsCmd1.ExecuteReader
+            Using reader As IDataReader = Cmd.ExecuteReader
 
                 'Read and postprocess the Data from the Host DB
                 While reader.Read
@@ -619,18 +618,18 @@ Public Class DatabaseLookup
                 Connection.Open()
             End If
 
-            Dim HsCmd1 As IDbCommand = Connection.CreateCommand
+            Dim Cmd As IDbCommand = Connection.CreateCommand
 
-            HsCmd1.CommandText = "select * from [PartDetail] where [ToPart] = @ToPart"
+            Cmd.CommandText = "select * from [PartDetail] where [ToPart] = @ToPart"
 
             If TypeOf Connection Is SqlServerCe.SqlCeConnection Then
-                HsCmd1.Parameters.Add(CreateSqlCeParameter("@ToPart", ToPart))
+                Cmd.Parameters.Add(CreateSqlCeParameter("@ToPart", ToPart))
             Else
-                HsCmd1.Parameters.Add(CreateSqlParameter("@ToPart", ToPart))
+                Cmd.Parameters.Add(CreateSqlParameter("@ToPart", ToPart))
             End If
 
             'Execute the SQL Query
-            Using reader As IDataReader = HsCmd1.ExecuteReader
+            Using reader As IDataReader = Cmd.ExecuteReader
 
                 'Read and postprocess the Data from the Host DB
                 If reader.Read Then
@@ -683,12 +682,12 @@ Public Class DatabaseLookup
                 Connection.Open()
             End If
 
-            Dim HsCmd1 As IDbCommand = Connection.CreateCommand
+            Dim Cmd As IDbCommand = Connection.CreateCommand
 
-            HsCmd1.CommandText = SelectSQL_Color
+            Cmd.CommandText = SelectSQL_Color
 
             'Execute the SQL Query
-            Using reader As IDataReader = HsCmd1.ExecuteReader
+            Using reader As IDataReader = Cmd.ExecuteReader
 
                 'Read and postprocess the Data from the Host DB
                 While reader.Read
@@ -732,24 +731,24 @@ Public Class DatabaseLookup
                 Connection.Open()
             End If
 
-            Dim HsCmd1 As IDbCommand = Connection.CreateCommand
-            HsCmd1.CommandText = SelectSQL_ProcessCodes
+            Dim Cmd As IDbCommand = Connection.CreateCommand
+            Cmd.CommandText = SelectSQL_ProcessCodes
 
             'Execute the SQL Query
-            Using reader As IDataReader = HsCmd1.ExecuteReader
+            Using reader As IDataReader = Cmd.ExecuteReader
 
                 'Read and postprocess the Data from the Host DB
                 While reader.Read
 
-                    Dim PrClRec As New ProcessCodesRecord
+                    Dim ProcessCodeRec As New ProcessCodesRecord
 
-                    With PrClRec
+                    With ProcessCodeRec
                         .ProcessCode = ConvertToInt32(reader(0).ToString(), DefaultValues.DefaultColorProcessCode)
                         .ProcessDesc = ConvertToString(reader(1).ToString(), DefaultValues.DefaultColorProcessDesc, TruncateFlag)
                         .ProcessShortDesc = ConvertToString(reader(2).ToString(), DefaultValues.DefaultColorProcessDescShort, TruncateFlag)
                     End With
 
-                    ProcessCodeList.Add(PrClRec)
+                    ProcessCodeList.Add(ProcessCodeRec)
                 End While
             End Using
 

@@ -36,8 +36,8 @@ Public Class HostControl
     Private m_ControlStartTimestamp As DateTime
     Private m_NextStationHellotime As DateTime
 
-    Private m_evtSetAppDomainParmsCalled As New ManualResetEvent(False)
-    Private m_CrtClntDatAccessMutex As New ManualResetEvent(False)
+    Private m_evtRestartRequested As New ManualResetEvent(False)
+    Private m_evtStationStatusChanged As New ManualResetEvent(False)
 
     Private m_StationIsEnabled As Boolean = False
     Private m_StationIsRunning As Boolean = False
@@ -47,7 +47,7 @@ Public Class HostControl
 
     Private m_DatabaseLookup As DatabaseLookup
 
-    Private m_DBLogLastWriteTimestamp As Integer = 0
+    Private m_HostDBFailedCheckCount As Integer = 0
     ''' <summary>
     ''' While the link is down, the station is probed at most once per this many milliseconds.
     ''' </summary>
@@ -131,7 +131,7 @@ Public Class HostControl
     Public Sub Restart(ByVal HostUri As Uri, ByVal HostDBConnectionString As String)
         m_StationHostUri = HostUri
         m_StationHostDBConnectionString = HostDBConnectionString
-        Dim ret As Boolean = m_evtSetAppDomainParmsCalled.Set
+        Dim ret As Boolean = m_evtRestartRequested.Set
     End Sub
 
     ''' <summary>
@@ -220,13 +220,13 @@ Public Class HostControl
     Public Sub SetStationStatus(ByVal IsEnabled As Boolean, ByVal IsRunning As Boolean, ByVal ReaderOnLine As Boolean)
         ' The event doubles as the lock object. The worker resets it under the same lock, so a
         ' status change made during a push cannot be lost.
-        SyncLock m_CrtClntDatAccessMutex
+        SyncLock m_evtStationStatusChanged
 
             m_StationIsEnabled = IsEnabled
             m_StationIsRunning = IsRunning
             m_ReaderOnLine = ReaderOnLine
 
-            m_CrtClntDatAccessMutex.Set()
+            m_evtStationStatusChanged.Set()
 
         End SyncLock
     End Sub
@@ -264,9 +264,9 @@ Public Class HostControl
 
         ' The Select Case below relies on this index order.
         Dim SignalledHandles(3) As WaitHandle
-        SignalledHandles(0) = m_CrtClntDatAccessMutex
+        SignalledHandles(0) = m_evtStationStatusChanged
         SignalledHandles(1) = m_TagObsBlockingQueue.WaitHandle
-        SignalledHandles(2) = m_evtSetAppDomainParmsCalled
+        SignalledHandles(2) = m_evtRestartRequested
         SignalledHandles(3) = StopEvent
 
         Dim WaitHandlesIdx As Integer = 0
@@ -274,7 +274,7 @@ Public Class HostControl
         Dim DesiredTagsToSend As Integer = 10
         Dim StationWasConnected As Boolean = False
         Dim LostTCPLinkTimer As New Stopwatch
-        Dim LocalTimeTagCanBeSent As Boolean = False
+        Dim StationProbeDue As Boolean = False
         Dim NextHostDBCheckTimestamp As DateTime = Date.Now.AddSeconds(30)
         Dim StationIsConnected As Boolean
 
@@ -284,8 +284,8 @@ Public Class HostControl
 
                 ' This is a manual-reset event, and WaitAny below does not clear it. It therefore
                 ' stays set until this block resets it on the following pass.
-                If m_evtSetAppDomainParmsCalled.WaitOne(0, False) Then
-                    Dim ret As Boolean = m_evtSetAppDomainParmsCalled.Reset()
+                If m_evtRestartRequested.WaitOne(0, False) Then
+                    Dim ret As Boolean = m_evtRestartRequested.Reset()
                     RaiseEvent ConnectionStatusChanged(Me, StationWasConnected)
 
                     If IsDebuggerPresent Then
@@ -294,7 +294,7 @@ Public Class HostControl
                     m_StationControl.ChangeEndpoint(m_StationHostUri)
                     Me.m_DatabaseLookup = New DatabaseLookup(m_StationHostDBConnectionString, m_StationLocalCommonAppDataPath)
                     ' Probe the new endpoint at once instead of waiting out the link timer.
-                    LocalTimeTagCanBeSent = True
+                    StationProbeDue = True
 
                 End If
 
@@ -306,10 +306,10 @@ Public Class HostControl
                     ' or by the Else branch below.
                     If LostTCPLinkTimer.ElapsedMilliseconds > m_MaxLostTCPLinkTime_ms Then
                         LostTCPLinkTimer.Reset()
-                        LocalTimeTagCanBeSent = True
+                        StationProbeDue = True
                     End If
 
-                    If LocalTimeTagCanBeSent Then
+                    If StationProbeDue Then
 
                         Dim DBStnRply As StationReply = m_StationControl.GetStationStatus()
 
@@ -319,7 +319,7 @@ Public Class HostControl
                             LostTCPLinkTimer.Start()
                         End If
 
-                        LocalTimeTagCanBeSent = False
+                        StationProbeDue = False
 
                     Else
                         LostTCPLinkTimer.Start()
@@ -331,7 +331,7 @@ Public Class HostControl
                 If StationIsConnected <> StationWasConnected Then
 
                     If StationIsConnected Then
-                        m_CrtClntDatAccessMutex.Set()
+                        m_evtStationStatusChanged.Set()
                     Else
                         LostTCPLinkTimer.Reset()
                         LostTCPLinkTimer.Start()
@@ -344,10 +344,10 @@ Public Class HostControl
 
                 If StationIsConnected Then
 
-                    If m_CrtClntDatAccessMutex.WaitOne(0, False) Then
-                        SyncLock m_CrtClntDatAccessMutex
+                    If m_evtStationStatusChanged.WaitOne(0, False) Then
+                        SyncLock m_evtStationStatusChanged
                             m_StationControl.InvokeWithTimeout(ReplyTimeout, m_StationIsEnabled, m_StationIsRunning, m_ReaderOnLine)
-                            Dim ret As Boolean = m_CrtClntDatAccessMutex.Reset()
+                            Dim ret As Boolean = m_evtStationStatusChanged.Reset()
                         End SyncLock
                     End If
 
@@ -413,14 +413,14 @@ Public Class HostControl
 
                     If m_DatabaseLookup.IsAvailable Then
                         NextHostDBCheckTimestamp = Date.Now.AddHours(c_intHostDBLoggingThresholdHours)
-                        Logger.LogMessage(Logger.LogLevel.MessageLevel, "Host database available after {0} failed checks, next check at {1}", m_DBLogLastWriteTimestamp.ToString(), NextHostDBCheckTimestamp.ToString())
-                        m_DBLogLastWriteTimestamp = 0
+                        Logger.LogMessage(Logger.LogLevel.MessageLevel, "Host database available after {0} failed checks, next check at {1}", m_HostDBFailedCheckCount.ToString(), NextHostDBCheckTimestamp.ToString())
+                        m_HostDBFailedCheckCount = 0
                     Else
-                        m_DBLogLastWriteTimestamp += 1
-                        If m_DBLogLastWriteTimestamp > 10 Then
+                        m_HostDBFailedCheckCount += 1
+                        If m_HostDBFailedCheckCount > 10 Then
                             NextHostDBCheckTimestamp = Date.Now.AddHours(c_intHostDBLoggingThresholdHours)
-                            Logger.LogMessage(Logger.LogLevel.MessageLevel, "Host database unavailable after {0} checks, next check at {1}", m_DBLogLastWriteTimestamp.ToString(), NextHostDBCheckTimestamp.ToString())
-                            m_DBLogLastWriteTimestamp = 0
+                            Logger.LogMessage(Logger.LogLevel.MessageLevel, "Host database unavailable after {0} checks, next check at {1}", m_HostDBFailedCheckCount.ToString(), NextHostDBCheckTimestamp.ToString())
+                            m_HostDBFailedCheckCount = 0
                         Else
                             NextHostDBCheckTimestamp = Date.Now.AddMinutes(1)
                         End If
