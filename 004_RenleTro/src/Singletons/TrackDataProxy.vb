@@ -56,7 +56,7 @@ Namespace Singletons
             Try
                 ' A client is created for every call because a faulted WCF channel cannot be
                 ' reused.
-                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(("NetTcpBinding_IGalaxyTRACKData"), _endpointAddress)
+                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(BindingConfigurationName, _endpointAddress)
                 text = client.Ping()
                 success = True
                 ' Close runs after success is set, so if Close throws, the catch still turns the
@@ -88,7 +88,7 @@ Namespace Singletons
             Dim success As Boolean = False
             Dim client As RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient = Nothing
             Try
-                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(("NetTcpBinding_IGalaxyTRACKData"), _endpointAddress)
+                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(BindingConfigurationName, _endpointAddress)
                 client.Configure(timeout, useHmac, useEncryption, useCompression)
                 ' Success is set only after Close returns, so a failed close counts as a failed
                 ' call.
@@ -114,7 +114,7 @@ Namespace Singletons
             Dim success As Boolean = False
             Dim client As RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient = Nothing
             Try
-                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(("NetTcpBinding_IGalaxyTRACKData"), _endpointAddress)
+                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(BindingConfigurationName, _endpointAddress)
                 ' IsError True maps to 1 and False maps to 0, so the call succeeds only when
                 ' IsError is False (0 = 0).
                 success = (If((client.SubmitTagObservation(observation).IsError), 1, 0) = (0))
@@ -139,7 +139,7 @@ Namespace Singletons
             Dim success As Boolean = False
             Dim client As RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient = Nothing
             Try
-                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(("NetTcpBinding_IGalaxyTRACKData"), _endpointAddress)
+                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(BindingConfigurationName, _endpointAddress)
                 success = (If((client.SubmitHookObservation(observation).IsError), 1, 0) = (0))
                 client.Close()
             Catch ex As System.Exception
@@ -162,7 +162,7 @@ Namespace Singletons
             Dim client As RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient = Nothing
             Dim reply As RenleTro.GalaxyTRACK.AIM.StationReply = Nothing
             Try
-                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(("NetTcpBinding_IGalaxyTRACKData"), _endpointAddress)
+                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(BindingConfigurationName, _endpointAddress)
                 ' The reply is returned even when IsError is set, so callers must check it. It is
                 ' Nothing only if the call itself threw.
                 reply = client.GetStationStatus()
@@ -192,7 +192,7 @@ Namespace Singletons
             Dim client As RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient = Nothing
             Dim reply As RenleTro.GalaxyTRACK.AIM.StationReply = Nothing
             Try
-                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(("NetTcpBinding_IGalaxyTRACKData"), _endpointAddress)
+                client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(BindingConfigurationName, _endpointAddress)
                 ' Same rules as GetStationStatus: the reply is returned as received, and the flag
                 ' tracks IsError and any exception.
                 reply = client.GetStationDetails()

@@ -637,7 +637,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
             ' StartsWith is case-sensitive here, so only the lowercase short form gets the prefix.
             ' Any other casing has to pass the full pattern as it stands.
             If Uri.StartsWith(UriTagType & ":") Then
-                Uri = "urn:mellelio:tag:" & Uri
+                Uri = UriMelleLioTagTypePrefix & Uri
             End If
             If Regex.IsMatch(Uri, UriRegexPatternTag) Then
                 ' "urn:mellelio:tag:aim-96:body" splits on ':' into five parts, with the body at

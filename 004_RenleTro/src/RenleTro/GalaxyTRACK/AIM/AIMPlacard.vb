@@ -228,7 +228,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
         Public Shared Function ParseTagEncodingURI(ByVal Uri As String) As AIMPlacard
 
             'First we need to add the urn prefix if only the short form is given.
-            If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then Uri = "urn:mellelio:tag:" & Uri
+            If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then Uri = UriMelleLioTagTypePrefix & Uri
 
             ' After the prefix is added, splitting on ':' puts the body at index 4. For example,
             ' "aim-placard:4.0.12" gives "4.0.12".
@@ -306,7 +306,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
         Public Sub New(ByVal ColorCode As UInt16)
 
             ' The 4 and 0 match the only header and sub-header values the field ranges allow.
-            MyBase.New(96, DsfidAfi.AimPlacard, 4, 0)
+            MyBase.New(NumBits, DsfidAfi.AimPlacard, MinHeaderValue, MinSubHeaderValue)
             ' Goes through the property so the 1..65535 bounds apply, which means a color code of
             ' 0 is outside them.
             Me.ColorCode = ColorCode
@@ -317,8 +317,8 @@ Namespace RenleTro.GalaxyTRACK.AIM
             ' Data whose header code (the most significant byte of the first EPC word) is not 4
             ' is rejected with ArgumentException before the tag is initialized.
             Dim Part As Byte = MSByte.GetMSByte(EPCData(0))
-            If Part <> 4 Then Throw New ArgumentException(String.Format("The header code of the EPC data must equal 4, not {1}. Gen2PC: {0}.", Gen2PC, Part), "EPCData")
-            Me.Initialize(96, Gen2PC, EPCData)
+            If Part <> MinHeaderValue Then Throw New ArgumentException(String.Format("The header code of the EPC data must equal 4, not {1}. Gen2PC: {0}.", Gen2PC, Part), "EPCData")
+            Me.Initialize(NumBits, Gen2PC, EPCData)
         End Sub
 
 #End Region

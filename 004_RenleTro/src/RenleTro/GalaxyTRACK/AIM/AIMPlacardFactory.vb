@@ -39,7 +39,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
         End Function
 
         Public Overrides Function Create(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16) As NonEPCTag
-            Return Me.Create(96, Gen2PC, EPCData)
+            Return Me.Create(AIMPlacard.NumBits, Gen2PC, EPCData)
         End Function
 
         Public Overrides Function IsValidAFI(ByVal AFI As Byte) As Boolean
