@@ -115,9 +115,8 @@ Namespace Singletons
             Dim client As RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient = Nothing
             Try
                 client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(BindingConfigurationName, _endpointAddress)
-                ' IsError True maps to 1 and False maps to 0, so the call succeeds only when
-                ' IsError is False (0 = 0).
-                success = (If((client.SubmitTagObservation(observation).IsError), 1, 0) = (0))
+                ' The call succeeds only when IsError is False.
+                success = Not client.SubmitTagObservation(observation).IsError
                 client.Close()
             Catch ex As System.Exception
                 If client IsNot Nothing Then
@@ -140,7 +139,7 @@ Namespace Singletons
             Dim client As RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient = Nothing
             Try
                 client = New RenleTro.GalaxyTRACK.AIM.GalaxyTRACKDataClient(BindingConfigurationName, _endpointAddress)
-                success = (If((client.SubmitHookObservation(observation).IsError), 1, 0) = (0))
+                success = Not client.SubmitHookObservation(observation).IsError
                 client.Close()
             Catch ex As System.Exception
                 If client IsNot Nothing Then
@@ -168,7 +167,7 @@ Namespace Singletons
                 reply = client.GetStationStatus()
                 ' If the reply is Nothing, reading IsError throws, and the catch records the call
                 ' as failed.
-                success = (If((reply.IsError), 1, 0) = (0))
+                success = Not reply.IsError
                 ' If Close throws here, the flag becomes false, but the reply that was already
                 ' received is still returned.
                 client.Close()
@@ -196,7 +195,7 @@ Namespace Singletons
                 ' Same rules as GetStationStatus: the reply is returned as received, and the flag
                 ' tracks IsError and any exception.
                 reply = client.GetStationDetails()
-                success = (If((reply.IsError), 1, 0) = (0))
+                success = Not reply.IsError
                 client.Close()
             Catch ex As System.Exception
                 If client IsNot Nothing Then

@@ -177,13 +177,12 @@ Public Class DatabaseLookup
             bRemoveLocal = True
         End If
         If bRemoveLocal Then
-            Dim Level As Int32 = Logger.LogLevel.alert
             Dim msg As String = "Local database [{0}] is missing or out of date (previous update date: [{1}]). Recreating from host database [{2}]"
             Dim args(2) As Object
             args(0) = LocalDatabaseName
             args(1) = UpdateDate
             args(2) = LocalDbVer
-            Logger.LogEvent(CType(Level, Logger.LogLevel), msg, args)
+            Logger.LogEvent(Logger.LogLevel.alert, msg, args)
             Dim BackupFile As String = IO.Path.Combine(IO.Path.GetDirectoryName(Me.LocalDatabaseVersionFile), String.Format("HostCache_{0}.bak", UpdateDate))
             If File.Exists(Me.LocalDatabaseFilename) Then
                 File.Copy(Me.LocalDatabaseFilename, BackupFile, True)
@@ -195,12 +194,11 @@ Public Class DatabaseLookup
             ' missing-file check would try again.
             WriteLocalDatabaseVersion()
             Dim Created As Boolean = CreateLocalHostDatabaseCopy(Me.LocalDatabaseFilename, Me.LocalDatabaseFullConnectionString)
-            Dim DoneLevel As Int32 = Logger.LogLevel.alert
             Dim DoneMsg As String = "Local database recreated. Version [{0}] replaced by [{1}]"
             Dim DoneArgs(1) As Object
             DoneArgs(0) = UpdateDate
             DoneArgs(1) = LocalDbVer
-            Logger.LogEvent(CType(DoneLevel, Logger.LogLevel), DoneMsg, DoneArgs)
+            Logger.LogEvent(Logger.LogLevel.alert, DoneMsg, DoneArgs)
         End If
 
 
@@ -566,7 +564,7 @@ Public Class DatabaseLookup
                         .Description = ConvertToString(reader(3).ToString(), Nothing, TruncateFlag)
                         ' Tested against DBNull before the cast, because casting DBNull to Byte()
                         ' throws InvalidCastException.
-                        If Not CType(reader(4), Object) Is DBNull.Value Then
+                        If Not reader(4) Is DBNull.Value Then
                             .Image = CType(reader(4), Byte())
                         Else
                             .Image = Nothing
@@ -642,7 +640,7 @@ Public Class DatabaseLookup
                         .FromPart = ConvertToString(reader(1).ToString(), Nothing, TruncateFlag)
                         .ToPart = ConvertToString(reader(2).ToString(), Nothing, TruncateFlag)
                         .Description = ConvertToString(reader(3).ToString(), Nothing, TruncateFlag)
-                        If Not CType(reader(4), Object) Is DBNull.Value Then
+                        If Not reader(4) Is DBNull.Value Then
                             .Image = CType(reader(4), Byte())
                         Else
                             .Image = Nothing

@@ -143,7 +143,7 @@ Public Class TagObservation
                 mTagId = Value
                 ' mEPCData always follows the tag's text, so the two cannot disagree after this
                 ' setter.
-                mEPCData = CType(mTagId, Object).ToString()
+                mEPCData = mTagId.ToString()
             Else
                 mTagId = Nothing
                 mEPCData = Nothing
@@ -173,7 +173,7 @@ Public Class TagObservation
     <XmlElement("TagId")> _
     Protected Property XmlTagId() As String
         Get
-            Return (CType(mTagId, Object).ToString())
+            Return mTagId.ToString()
         End Get
         Set(ByVal Value As String)
             Me.mTagId = Nothing
@@ -187,7 +187,7 @@ Public Class TagObservation
             ' This prefers the parsed tag's text and falls back to the raw string after a failed
             ' parse. It returns Nothing when neither is set.
             If (mTagId IsNot Nothing) Then
-                Return (CType(mTagId, Object).ToString())
+                Return mTagId.ToString()
             Else
                 Return mEPCData
             End If
