@@ -202,7 +202,7 @@ Friend NotInheritable Class TagObservationStore
                     If (Not names.Contains(entry.Key)) Then
                         Log(LogLevel.Debug, StringTable.ReadPrefixedString(13466), entry.Key)
                         Try
-                            Dim updated As Integer = SqlTx.ExecuteNonQuery(Me, entry.Value)
+                            SqlTx.ExecuteNonQuery(Me, entry.Value)
                             Log(LogLevel.Debug, StringTable.ReadPrefixedString(13561), entry.Key)
                         Catch ex As Exception
                             Log(LogLevel.Error, StringTable.ReadPrefixedString(9232), ex)

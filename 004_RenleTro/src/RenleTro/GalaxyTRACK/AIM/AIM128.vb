@@ -677,7 +677,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
           DelimitedList.Delimiter, EPCData.AsString("X4", ""))
 
         Dim Encoding As EPCEncoding = Nothing
-        Dim Result = TryTagHexToEPCEncoding(TagHex, Encoding)
+        TryTagHexToEPCEncoding(TagHex, Encoding)
 
         Return Encoding
       Catch ex As Exception
@@ -688,7 +688,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
     Public Shared Function TryConvertRawURIToEPCEncoding(ByVal RawURI As String) As EPCEncoding
       Try
         Dim Encoding As EPCEncoding = Nothing
-        Dim Result = TryRawURIToEPCEncoding(RawURI, Encoding)
+        TryRawURIToEPCEncoding(RawURI, Encoding)
 
         Return Encoding
       Catch ex As Exception
@@ -835,7 +835,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
     Protected Shared Function IsPartNumberValid(ByVal EncodedPartNumber As Byte()) As Boolean
       Dim ValueIsOK As Boolean = True
       Try
-        Dim PartNumber = DecodePartNumber(EncodedPartNumber)
+        DecodePartNumber(EncodedPartNumber)
       Catch ex As Exception
         Return False
       End Try
@@ -908,7 +908,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
       Dim ValueIsOK As Boolean = True
 
       Try
-        Dim MfrDate = DecodeMfrDate(EncodedMfrDate)
+        DecodeMfrDate(EncodedMfrDate)
       Catch ex As Exception
         Return False
       End Try

@@ -782,7 +782,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
             Dim ret As Boolean = False
             Try
                 '... Simply attempt to decode a mfr date. Function throws exception if illegal
-                Dim TestDate = DecodeMfrDate(EncodedMfrDate)
+                DecodeMfrDate(EncodedMfrDate)
                 ret = True
             Catch ex As Exception
                 Logging.Log.Logger.LogException(ex)

@@ -309,7 +309,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
         Public Shared Function TryConvertTagHexToEPCEncoding(ByVal TagHex As String) As EPCEncoding
             Try
                 Dim TagEncoding As EPCEncoding = Nothing
-                Dim Success As Boolean = TryCreate(TagHex, TagEncoding)
+                TryCreate(TagHex, TagEncoding)
 
                 Return TagEncoding
 
@@ -321,7 +321,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
         Public Shared Function TryConvertRawURIToEPCEncoding(ByVal RawURI As String) As EPCEncoding
             Try
                 Dim TagEncoding As EPCEncoding = Nothing
-                Dim Success As Boolean = TryCreateFromURI(RawURI, TagEncoding)
+                TryCreateFromURI(RawURI, TagEncoding)
 
                 Return TagEncoding
 

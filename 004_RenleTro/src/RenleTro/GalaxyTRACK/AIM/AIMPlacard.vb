@@ -200,7 +200,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
         Public Shared Shadows Function TryConvertTagHexToEPCEncoding(ByVal TagHex As String) As EPCEncoding
             Try
                 Dim Encoding As EPCEncoding = Nothing
-                Dim IsValidHex As Boolean = TryConvertHexToEPCEncoding(TagHex, Encoding)
+                TryConvertHexToEPCEncoding(TagHex, Encoding)
                 Return Encoding
             Catch ex As Exception
                 Return Nothing
@@ -210,7 +210,7 @@ Namespace RenleTro.GalaxyTRACK.AIM
         Public Shared Shadows Function TryConvertRawURIToEPCEncoding(ByVal RawURI As String) As EPCEncoding
             Try
                 Dim Encoding As EPCEncoding = Nothing
-                Dim IsValidRawURI As Boolean = EPCEncoding.TryConvertRawURIToEncoding(RawURI, Encoding)
+                EPCEncoding.TryConvertRawURIToEncoding(RawURI, Encoding)
                 Return Encoding
             Catch ex As Exception
                 Return Nothing

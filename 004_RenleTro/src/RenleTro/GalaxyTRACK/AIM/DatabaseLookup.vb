@@ -158,7 +158,7 @@ Public Class DatabaseLookup
         Dim UpdateDate As String = ""
         Dim DbPath As String = System.IO.Path.GetDirectoryName(Me.LocalDatabaseFilename)
         If Not Directory.Exists(DbPath) Then
-            Dim Di As DirectoryInfo = Directory.CreateDirectory(DbPath)
+            Directory.CreateDirectory(DbPath)
         End If
 
         If File.Exists(Me.LocalDatabaseVersionFile) Then
@@ -193,7 +193,7 @@ Public Class DatabaseLookup
             ' the cache as current even if creation here failed, and only the constructor's
             ' missing-file check would try again.
             WriteLocalDatabaseVersion()
-            Dim Created As Boolean = CreateLocalHostDatabaseCopy(Me.LocalDatabaseFilename, Me.LocalDatabaseFullConnectionString)
+            CreateLocalHostDatabaseCopy(Me.LocalDatabaseFilename, Me.LocalDatabaseFullConnectionString)
             Dim DoneMsg As String = "Local database recreated. Version [{0}] replaced by [{1}]"
             Dim DoneArgs(1) As Object
             DoneArgs(0) = UpdateDate
@@ -849,7 +849,7 @@ Public Class DatabaseLookup
                     Try
                         Dim Cmd As SqlServerCe.SqlCeCommand = LocalDB.CreateCommand
                         Cmd.CommandText = Table.Value.CreateStatement
-                        Dim Rows As Integer = Cmd.ExecuteNonQuery
+                        Cmd.ExecuteNonQuery()
                         Logger.LogMessage(Logger.LogLevel.info, "Table [{0}] created in the local database.", Table.Key)
                     Catch ex As Exception
                         Logger.LogMessage(Logger.LogLevel.alert, "Failed to create a table in the local database.", ex)
@@ -870,13 +870,13 @@ Public Class DatabaseLookup
         Try
             Dim DbPath As String = System.IO.Path.GetDirectoryName(DatabaseFilename)
             If Not Directory.Exists(DbPath) Then
-                Dim Di As DirectoryInfo = Directory.CreateDirectory(DbPath)
+                Directory.CreateDirectory(DbPath)
             End If
             Dim Engine As New SqlCeEngine(ConnectionString)
             Engine.CreateDatabase()
             Dim LocalDB As SqlServerCe.SqlCeConnection = ConnectToSQLServerCe(ConnectionString)
             LocalDB.Open()
-            Dim TablesCreated As Boolean = CreateLocalTables(LocalDB)
+            CreateLocalTables(LocalDB)
             LocalDB.Close()
             LocalDatabaseExists = True
             Return True

@@ -79,9 +79,8 @@ Public Class HostControl
         m_StationControl = New TrackDataProxy(HostUri)
 
         m_StationLocalCommonAppDataPath = Path.Combine(GetCommonAppDataPath, "StationData")
-        Dim dirInfo As DirectoryInfo
         If Not Directory.Exists(m_StationLocalCommonAppDataPath) Then
-            dirInfo = Directory.CreateDirectory(m_StationLocalCommonAppDataPath)
+            Directory.CreateDirectory(m_StationLocalCommonAppDataPath)
         End If
 
         m_TagBuffer = New TagObservationStore(m_StationLocalCommonAppDataPath)
@@ -131,7 +130,7 @@ Public Class HostControl
     Public Sub Restart(ByVal HostUri As Uri, ByVal HostDBConnectionString As String)
         m_StationHostUri = HostUri
         m_StationHostDBConnectionString = HostDBConnectionString
-        Dim ret As Boolean = m_evtRestartRequested.Set
+        m_evtRestartRequested.Set()
     End Sub
 
     ''' <summary>
@@ -285,11 +284,11 @@ Public Class HostControl
                 ' This is a manual-reset event, and WaitAny below does not clear it. It therefore
                 ' stays set until this block resets it on the following pass.
                 If m_evtRestartRequested.WaitOne(0, False) Then
-                    Dim ret As Boolean = m_evtRestartRequested.Reset()
+                    m_evtRestartRequested.Reset()
                     RaiseEvent ConnectionStatusChanged(Me, StationWasConnected)
 
                     If IsDebuggerPresent Then
-                        Dim StnRply As StationReply = m_StationControl.GetStationDetails()
+                        m_StationControl.GetStationDetails()
                     End If
                     m_StationControl.ChangeEndpoint(m_StationHostUri)
                     Me.m_DatabaseLookup = New DatabaseLookup(m_StationHostDBConnectionString, m_StationLocalCommonAppDataPath)
@@ -311,7 +310,7 @@ Public Class HostControl
 
                     If StationProbeDue Then
 
-                        Dim DBStnRply As StationReply = m_StationControl.GetStationStatus()
+                        m_StationControl.GetStationStatus()
 
                         StationIsConnected = m_StationControl.LastCallSucceeded
                         If Not StationIsConnected Then
@@ -347,7 +346,7 @@ Public Class HostControl
                     If m_evtStationStatusChanged.WaitOne(0, False) Then
                         SyncLock m_evtStationStatusChanged
                             m_StationControl.InvokeWithTimeout(ReplyTimeout, m_StationIsEnabled, m_StationIsRunning, m_ReaderOnLine)
-                            Dim ret As Boolean = m_evtStationStatusChanged.Reset()
+                            m_evtStationStatusChanged.Reset()
                         End SyncLock
                     End If
 
@@ -380,7 +379,7 @@ Public Class HostControl
                                  Idx < DesiredTagsToSend
 
                             If m_StationControl.SubmitTagObservation(m_TagObsBlockingQueue.Peek()) Then
-                                Dim TagObsSent As TagObservation = m_TagObsBlockingQueue.Dequeue()
+                                m_TagObsBlockingQueue.Dequeue()
                                 RaiseEvent TagObservationSent(Me, m_TagBuffer.Count)
                                 Idx += 1
                             Else
@@ -485,7 +484,7 @@ Public Class HostControl
 
         ' A final station call is made only if the link was up when the loop ended.
         If m_StationControl.LastCallSucceeded Then
-            Dim LastStnRply As StationReply = m_StationControl.GetStationDetails()
+            m_StationControl.GetStationDetails()
         End If
 
         ' Readings still queued are moved to the local store, which sends them after the next start.
