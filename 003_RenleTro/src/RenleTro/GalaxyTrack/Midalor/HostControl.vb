@@ -40,11 +40,11 @@ Partial Public Class HostControl
 
             ' Append company and product name
             sCommonAppDataPath = Path.Combine(sCommonAppDataPath, _
-                   App.MyServices.MyHost.Application.Info.CompanyName.Trim(Path.GetInvalidPathChars))
+                   My.Application.Info.CompanyName.Trim(Path.GetInvalidPathChars))
             ' Trim removes invalid path characters only from the ends of each name; any inside a
             ' name are left in place. Result: CommonApplicationData, then company, then product.
             sCommonAppDataPath = Path.Combine(sCommonAppDataPath, _
-                   App.MyServices.MyHost.Application.Info.ProductName.Trim(Path.GetInvalidPathChars))
+                   My.Application.Info.ProductName.Trim(Path.GetInvalidPathChars))
         End If
         Return sCommonAppDataPath
     End Function
