@@ -27,16 +27,16 @@ Partial Public Class MIDALOR96A
   Public Const UriTagType As String = "midalor-96a"
 
   Public Const UriRegexPatternPrefix As String = "urn:mellelio:tag:midalor-96a:"
-  Private Const DecimalDigit As String = "[0-3]"
-  Private Const TwoDigit As String = "(1[0-4]|[1-9])"
+  Private Const FilterValuePattern As String = "[0-3]"
+  Private Const SignificantDigitsPattern As String = "(1[0-4]|[1-9])"
   Private Const VisibleASCII As String = "[\x20-\x7E]{0,6}"
-  Private Const Num55Digits As String = "[0-9]{1,14}"
+  Private Const SerialNumberDigitsPattern As String = "[0-9]{1,14}"
   ''' <summary>
   ''' Its groups are the filter, the significant digits, the serial-number prefix and the number.
   ''' </summary>
-  Public Const UriRegexPatternTagBody As String = "(" & DecimalDigit & ")\." & _
-                                                  TwoDigit & "(" & VisibleASCII & ")\." & _
-                                                  "(" & Num55Digits & ")"
+  Public Const UriRegexPatternTagBody As String = "(" & FilterValuePattern & ")\." & _
+                                                  SignificantDigitsPattern & "(" & VisibleASCII & ")\." & _
+                                                  "(" & SerialNumberDigitsPattern & ")"
   ''' <summary>
   ''' The prefix is matched case-insensitively and the body case-sensitively. For example,
   ''' "URN:MELLELIO:TAG:MIDALOR-96A:2.5AB.42" matches.
@@ -291,12 +291,12 @@ Partial Public Class MIDALOR96A
     Dim Fields() As String = {Match.Groups(1).Value, Match.Groups(2).Value, _
                               Match.Groups(3).Value, Match.Groups(4).Value}
     Dim aFilter As FilterValues = CType(CType(Fields(0), Byte), FilterValues)
-    Dim aMidalorId As Byte = CType(Fields(1), Byte)
-    Dim aMidalorIdSuffix As String = Fields(2)
+    Dim aSignificantDigits As Byte = CType(Fields(1), Byte)
+    Dim aSerialNumberPrefix As String = Fields(2)
     Dim aNumberPortion As ULong = CType(Fields(3), ULong)
     Dim TagEncoding As MIDALOR96A
     Try
-      TagEncoding = New MIDALOR96A(aFilter, aMidalorId, aMidalorIdSuffix, aNumberPortion)
+      TagEncoding = New MIDALOR96A(aFilter, aSignificantDigits, aSerialNumberPrefix, aNumberPortion)
     Catch ex As Exception
       Throw ex
     End Try
@@ -358,7 +358,7 @@ Partial Public Class MIDALOR96A
   End Function
 
   Public Shared Function IsSerialDigitsValid(ByVal SNDigits As String) As Boolean
-    Return Regex.IsMatch(SNDigits, "^" & Num55Digits & "$")
+    Return Regex.IsMatch(SNDigits, "^" & SerialNumberDigitsPattern & "$")
   End Function
 
   Public Shared Function IsValidSerialNumber(ByVal SerialNumber As String) As Boolean
