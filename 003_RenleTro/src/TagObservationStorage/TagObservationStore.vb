@@ -154,10 +154,10 @@ Namespace TagObservationStorage
                 Try
                     ' Each statement has its own Try, so one failed CREATE does not stop the rest.
                     ' The method still returns True in that case.
-                    For Each kvp In ColumnsAndTypeTSQL.Values
+                    For Each createSql In ColumnsAndTypeTSQL.Values
                         Try
                             Dim cmd As SqlCeCommand = sqlCE.CreateCommand()
-                            cmd.CommandText = kvp
+                            cmd.CommandText = createSql
                             cmd.ExecuteNonQuery()
                         Catch subEx As Exception
                             AppLogger.LogMsg(LogLevel.Error, "Problem creating table: {0}", subEx)
@@ -290,8 +290,8 @@ Namespace TagObservationStorage
         ''' <summary>
         ''' The event starts unsignalled and is changed only through StoredCount.
         ''' </summary>
-        Private mOpenDBReset As System.Threading.ManualResetEvent = New System.Threading.ManualResetEvent(False)
-        Private msg_mAcqSampleCount As Integer = 0
+        Private mNonEmptyEvent As System.Threading.ManualResetEvent = New System.Threading.ManualResetEvent(False)
+        Private mStoredCount As Integer = 0
 
 #Region " Constructors "
 
@@ -327,7 +327,7 @@ Namespace TagObservationStorage
         ''' </summary>
         Public ReadOnly Property NonEmptyHandle() As WaitHandle
             Get
-                Return Me.mOpenDBReset
+                Return Me.mNonEmptyEvent
             End Get
         End Property
 
@@ -456,14 +456,14 @@ Namespace TagObservationStorage
         ''' </summary>
         Private Property StoredCount() As Integer
             Get
-                Return Me.msg_mAcqSampleCount
+                Return Me.mStoredCount
             End Get
             Set(ByVal value As Integer)
-                Me.msg_mAcqSampleCount = value
-                If Me.msg_mAcqSampleCount > 0 Then
-                    Me.mOpenDBReset.Set()
+                Me.mStoredCount = value
+                If Me.mStoredCount > 0 Then
+                    Me.mNonEmptyEvent.Set()
                 Else
-                    Me.mOpenDBReset.Reset()
+                    Me.mNonEmptyEvent.Reset()
                 End If
             End Set
         End Property
