@@ -199,7 +199,7 @@ Partial Public Class MIDALOR96A
 #Region "public shared methods"
 
   Public Shared Shadows Function Compare(ByVal v1 As MelleLio.MelleLioTag, ByVal v2 As MelleLio.MelleLioTag) As Integer
-    Return EPCMemory.Compare(CType(v1, EPCMemory), CType(v2, EPCMemory))
+    Return EPCMemory.Compare(v1, v2)
   End Function
 
   ''' <summary>

@@ -193,9 +193,8 @@ Public MustInherit Class MelleLioTag
         ' NumWords - 1 is the upper bound, so the array holds NumWords zeroed words, and NumWords
         ' must be at least 1. Example: Header &H12 and SubHeader &H34 give Result(0) = &H1234.
         Dim Result As UShort() = New UShort(NumWords - 1) {}
-        Result(0) = CType((CType(Header, UInt16) << 8) Or _
-                          CType(SubHeader, UInt16), _
-                          UShort)
+        Result(0) = (CType(Header, UInt16) << 8) Or _
+                    CType(SubHeader, UInt16)
         Return Result
     End Function
 
