@@ -329,11 +329,9 @@ SerialNumberPattern & "$"
             PrivResult = IsSerialNumberPrefixValid( _
                 GetEPCField(My.Resources.Serial_Number_Prefix, 47, 24, 8))
 
-        ' The literals 1 and 999999 are the same limits as MinSerialNumberDigits and
-        ' MaxSerialNumberDigits and must change with them.
         If PrivResult Then _
             PrivResult = IsEPCFieldInRange(My.Resources.Serial_Number_Digits, _
-                23, 0, 1, 999999)
+                23, 0, MinSerialNumberDigits, MaxSerialNumberDigits)
 
         Return PrivResult
 
@@ -709,7 +707,7 @@ SerialNumberPattern & "$"
             ' 24-bit field.
             For Each ByteVal As Byte In EncodedSNPrefix
                 ' Civilians have no business with those control values...
-                If ByteVal >= &H20 AndAlso ByteVal <= &H7F Then _
+                If ByteVal >= MinSerialPrefixChar AndAlso ByteVal <= MaxSerialPrefixChar Then _
                     PrivResult &= ChrW(ByteVal)
 
             Next
