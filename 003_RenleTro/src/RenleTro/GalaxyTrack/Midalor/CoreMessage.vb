@@ -32,12 +32,12 @@ Namespace RenleTro.GalaxyTrack.Midalor
         End Sub
 
         ' New with Return class
-        Public Sub New(ByVal ErrMsg As CoreMessage)
+        Public Sub New(ByVal ErrMessage As CoreMessage)
             ' Only the code and message are copied, not the source's CurrentTime. A Nothing
             ' argument throws here.
             Me.New()
-            Me.ErrCode = ErrMsg.ErrCode
-            Me.ErrMsg = ErrMsg.ErrMsg
+            Me.ErrCode = ErrMessage.ErrCode
+            Me.ErrMsg = ErrMessage.ErrMsg
         End Sub
 
         '-------------------------------------------------------------------------------------
