@@ -66,7 +66,7 @@ Public Class GalaxyTrackHostService
 
 #Region "Event Handlers"
 
-    Private Shared Sub OnStationChanged(e As StationEventType, p As StationInfo)
+    Private Shared Sub OnStationChanged(EventType As StationEventType, StnInfo As StationInfo)
         If Not CARD_STATION And Not CARD_PLC Then _
             Return
         ' Failed callbacks are collected here and removed after the loop, because changing
@@ -75,7 +75,7 @@ Public Class GalaxyTrackHostService
         SyncLock _EventSubscribers
             For Each s In _EventSubscribers
                 Try
-                    s.StationChanged(e, p)
+                    s.StationChanged(EventType, StnInfo)
                 Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
                     AppLogger.LogMsg(LogLevel.Warning, "Host Service - OnStationChanged exception. " & ex.Message & ex.StackTrace)
                     RemoveList.Add(s)
@@ -85,31 +85,31 @@ Public Class GalaxyTrackHostService
         RemoveSubscriber(RemoveList)
     End Sub
 
-    Private Shared Sub RemoveSubscriber(ByVal e As List(Of IGalaxyTrackHostServiceEvents))
-        If e.Count > 0 Then
-            For Each s In e
+    Private Shared Sub RemoveSubscriber(ByVal Subscribers As List(Of IGalaxyTrackHostServiceEvents))
+        If Subscribers.Count > 0 Then
+            For Each s In Subscribers
                 Try
                     RemoveSubscriber(s)
                 Catch ex As Exception
                 End Try
             Next
             ' This empties the caller's list.
-            e.Clear()
+            Subscribers.Clear()
         End If
     End Sub
 
-    Private Sub AddSubscriber(ByVal e As IGalaxyTrackHostServiceEvents)
+    Private Sub AddSubscriber(ByVal Subscriber As IGalaxyTrackHostServiceEvents)
         SyncLock _EventSubscribers
             ' Nothing is ignored, and so is a second Subscribe of the same client.
-            If e IsNot Nothing AndAlso Not _EventSubscribers.Contains(e) Then _EventSubscribers.Add(e)
+            If Subscriber IsNot Nothing AndAlso Not _EventSubscribers.Contains(Subscriber) Then _EventSubscribers.Add(Subscriber)
         End SyncLock
     End Sub
 
-    Private Shared Sub RemoveSubscriber(ByVal e As IGalaxyTrackHostServiceEvents)
+    Private Shared Sub RemoveSubscriber(ByVal Subscriber As IGalaxyTrackHostServiceEvents)
         SyncLock _EventSubscribers
             Try
                 ' AddSubscriber keeps no duplicates, so one Remove takes the client out.
-                _EventSubscribers.Remove(e)
+                _EventSubscribers.Remove(Subscriber)
             Catch ex As Exception
             End Try
         End SyncLock
