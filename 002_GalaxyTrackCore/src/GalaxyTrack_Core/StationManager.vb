@@ -447,13 +447,13 @@ Public Class StationManager
         If (NewStnStatus IsNot Nothing) Then
             ' Create a new Station status event class which takes the station master , the current station status , 
             ' and the new station status and compares them to determine which properties have changed
-            Dim fEvent As New StationStatusEvent(StnInfo.StnMaster, StnInfo.StnStatus, NewStnStatus)
+            Dim StnStatusEvent As New StationStatusEvent(StnInfo.StnMaster, StnInfo.StnStatus, NewStnStatus)
             ' update the stations status record with the new status
             StnInfo.StnStatus.Copy(NewStnStatus)
             ' check to see if any of the status change events 
-            If fEvent.AnyStateChanges() Then
+            If StnStatusEvent.AnyStateChanges() Then
                 ' Only reached when the status event reports a change.
-                OnStationStatusEvent(fEvent)
+                OnStationStatusEvent(StnStatusEvent)
             End If
         End If
     End Sub
@@ -486,11 +486,11 @@ Public Class StationManager
         End If
     End Sub
 
-    Private Sub ClientLoggedOnOff(ByVal StnMaster As StationMaster, ByVal LogedOnOff As Boolean)
+    Private Sub ClientLoggedOnOff(ByVal StnMaster As StationMaster, ByVal IsLoggedOn As Boolean)
         Dim stnInfo = LookupStationByIPAddress(StnMaster.IPAddress)
         If (stnInfo IsNot Nothing) Then
             stnInfo.StnMaster = StnMaster
-            If (LogedOnOff) Then
+            If (IsLoggedOn) Then
                 stnInfo.StationLoggedOn()
                 ' IsOnLine is set directly, without a status event, so no online or offline entry
                 ' is logged and no StateUpdate is raised. ConnectionStateUpdate is raised even if
