@@ -113,9 +113,6 @@ Public Class StationManager
     End Sub
 
     Protected Function InitManager() As Boolean
-        ' Set locals so we know we are initialized during this processing cycle 
-
-        Dim fRetVal As Boolean = False
         AppLogger.LogMsgUncond(LogLevel.Info, Messages.GetString(8618))
 
         ' Attempt to initialize all stations and exit false if initialize all stations fails
