@@ -18,7 +18,7 @@ Public Class DatabasePurgeManager
 
     Private PurgeTimer As System.Timers.Timer
     Private isOperating As Boolean = False
-    Private configChangeEvent As ManualResetEvent
+    Private purgeIdleEvent As ManualResetEvent
     Private updateConfigEvent As AutoResetEvent
     Private forcePurgeEvent As AutoResetEvent
     Private purgeConfig As SortedList(Of String, Integer)
@@ -78,7 +78,7 @@ Public Class DatabasePurgeManager
         ConfigureOptions()
 
         ' Establish operation guard
-        configChangeEvent = New ManualResetEvent(True)
+        purgeIdleEvent = New ManualResetEvent(True)
 
         ' Create the timer and start it off
         PurgeTimer = New Timers.Timer(60000) ' 60 seconds, kickoff every minute to check purge criteria
@@ -91,7 +91,7 @@ Public Class DatabasePurgeManager
 
     Protected Sub ShutdownManager()
         AppLogger.LogMsgUncond(LogLevel.Config, "DatabasePurgeManager thread terminated")
-        configChangeEvent.WaitOne()
+        purgeIdleEvent.WaitOne()
     End Sub
 
     Private Sub ConfigureOptions()
@@ -106,7 +106,7 @@ Public Class DatabasePurgeManager
     End Sub
 
     Private Sub PerformPurgeOperations()
-        configChangeEvent.Reset()
+        purgeIdleEvent.Reset()
         isOperating = True
 
         Using sqldbConn As New SqlClient.SqlConnection(AppDataPaths.AppDataFolders.GetSqlConnectionString())
@@ -122,20 +122,20 @@ Public Class DatabasePurgeManager
         '
         ' Schedule next event here
         '
-        Dim xPurgeTime As Date = DateTime.Now
+        Dim nextPurgeTime As Date = DateTime.Now
 
         If (DateTime.Now.TimeOfDay.CompareTo(New TimeSpan(3, 0, 0)) >= 0) Then
-            xPurgeTime = DateTime.Now.AddDays(1).Date.AddHours(3) ' Tomorrow at 3am
+            nextPurgeTime = DateTime.Now.AddDays(1).Date.AddHours(3) ' Tomorrow at 3am
         Else
-            xPurgeTime = DateTime.Now.Date.AddHours(3) ' Today at 3am
+            nextPurgeTime = DateTime.Now.Date.AddHours(3) ' Today at 3am
         End If
 
         ' For example, a purge ending at 14:00 sets 13 hours, or 46,800,000 ms. A purge at exactly
         ' 3:00:00 or later waits until tomorrow.
-        PurgeTimer.Interval = xPurgeTime.Subtract(DateTime.Now).TotalMilliseconds
+        PurgeTimer.Interval = nextPurgeTime.Subtract(DateTime.Now).TotalMilliseconds
         PurgeTimer.Enabled = True
 
-        configChangeEvent.Set()
+        purgeIdleEvent.Set()
         isOperating = False
     End Sub
 
