@@ -52,34 +52,34 @@ Public Class GalaxyTrackData
     Public Function IsSerialNumberDuplicate(ByVal CustomerNbr As String, ByVal SerialNumber As String, ByRef IsDuplicate As Boolean) As StationReply Implements IGalaxyTrackData.IsSerialNumberDuplicate
         Dim sw = Stopwatch.StartNew
         Dim ClientIP As String = GetClientIP()
-        Dim TagObsMsg As New StationReply(ErrorCode.Undefined, "stephen - nondefinitely undefined")
+        Dim StnMsg As New StationReply(ErrorCode.Undefined, "stephen - nondefinitely undefined")
         Dim SM As StationMaster = Nothing
 
         ' Starts as True, so every failure path reports a duplicate: no connection, unknown
         ' station, or a query exception.
         IsDuplicate = True
 
-        Using LinkedConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
-            If OpenConnection(LinkedConn) Then
-                SM = InitStation(LinkedConn, ClientIP)
+        Using SQLConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
+            If OpenConnection(SQLConn) Then
+                SM = InitStation(SQLConn, ClientIP)
 
                 If SM.IsError Then
-                    TagObsMsg = New StationReply(SM)
+                    StnMsg = New StationReply(SM)
                 Else
                     Try
-                        Using SQLCmdMarkDuplicate As SqlCommand = LinkedConn.CreateCommand
-                            SQLCmdMarkDuplicate.CommandText = "SELECT COUNT(*) FROM dbo.MidalorTagData WHERE (SerialNumber = @SerialNo) AND (CustomerNbr = @CustomerNbr)"
-                            SQLCmdMarkDuplicate.Parameters.AddWithValue("@SerialNo", SerialNumber)
-                            SQLCmdMarkDuplicate.Parameters.AddWithValue("@CustomerNbr", CustomerNbr)
-                            Dim FoundCount As Integer = CInt(SQLCmdMarkDuplicate.ExecuteScalar)
+                        Using SQLCmdCountDuplicates As SqlCommand = SQLConn.CreateCommand
+                            SQLCmdCountDuplicates.CommandText = "SELECT COUNT(*) FROM dbo.MidalorTagData WHERE (SerialNumber = @SerialNo) AND (CustomerNbr = @CustomerNbr)"
+                            SQLCmdCountDuplicates.Parameters.AddWithValue("@SerialNo", SerialNumber)
+                            SQLCmdCountDuplicates.Parameters.AddWithValue("@CustomerNbr", CustomerNbr)
+                            Dim FoundCount As Integer = CInt(SQLCmdCountDuplicates.ExecuteScalar)
                             ' Any nonzero count, including more than one existing row, gives True.
                             IsDuplicate = CBool(FoundCount)
-                            TagObsMsg.ErrMsg = ""
-                            TagObsMsg.ErrCode = 0
+                            StnMsg.ErrMsg = ""
+                            StnMsg.ErrCode = 0
                         End Using
                     Catch ex As Exception
-                        TagObsMsg.ErrCode = ErrorCode.DatabaseError
-                        TagObsMsg.ErrMsg = ex.Message
+                        StnMsg.ErrCode = ErrorCode.DatabaseError
+                        StnMsg.ErrMsg = ex.Message
                     End Try
 
                     ' Raised for known stations even when the query threw. It is skipped only for
@@ -87,12 +87,12 @@ Public Class GalaxyTrackData
                     RaiseEvent ClientTransactionReceived(SM, "IsSerialNumberDuplicate")
                 End If
             Else
-                TagObsMsg = New StationReply(ErrorCode.DatabaseError, "Unable to connect to the database")
+                StnMsg = New StationReply(ErrorCode.DatabaseError, "Unable to connect to the database")
             End If
         End Using
 
         sw.Stop()
-        Return TagObsMsg
+        Return StnMsg
     End Function
 
     ''' <summary>
@@ -377,9 +377,9 @@ ExitPoint:
         Dim StnMsg As New StationReply(ErrorCode.Undefined, "stephen - nondefinitely undefined")
         Dim SM As StationMaster = Nothing
 
-        Using LinkedConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
-            If OpenConnection(LinkedConn) Then
-                SM = InitStation(LinkedConn, ClientIP)
+        Using SQLConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
+            If OpenConnection(SQLConn) Then
+                SM = InitStation(SQLConn, ClientIP)
 
                 ' The reply carries the lookup error back to an unregistered station. Only known
                 ' stations raise the status event.
@@ -415,9 +415,9 @@ ExitPoint:
         Dim TagObsMsg As New StationReply(ErrorCode.Undefined, "stephen - nondefinitely undefined")
         Dim SM As StationMaster = Nothing
 
-        Using LinkedConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
-            If OpenConnection(LinkedConn) Then
-                SM = InitStation(LinkedConn, ClientIP)
+        Using SQLConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
+            If OpenConnection(SQLConn) Then
+                SM = InitStation(SQLConn, ClientIP)
 
                 TagObsMsg = New StationReply(SM)
 
@@ -429,7 +429,7 @@ ExitPoint:
                     ' Raised before the insert, so it fires even when the insert fails.
                     RaiseEvent ClientTransactionReceived(SM, "TagObservation")
 
-                    If InsertMidalorTagRecord(LinkedConn, TagObs) Then
+                    If InsertMidalorTagRecord(SQLConn, TagObs) Then
                         TagObsMsg.ErrMsg = ""
                         TagObsMsg.ErrCode = RenleTro.GalaxyTrack.Midalor.ErrorCode.NoError
                     Else
@@ -529,28 +529,28 @@ ExitPoint:
     ''' <returns>A StationReply result that includes the execution status of this function.</returns>
     Public Function StationLogOn() As StationReply Implements IGalaxyTrackData.StationLogOn
         Dim sw = Stopwatch.StartNew
-        Dim TagObsMsg As New StationReply(ErrorCode.Undefined, "stephen - nondefinitely undefined")
+        Dim StnMsg As New StationReply(ErrorCode.Undefined, "stephen - nondefinitely undefined")
         Dim ClientIP As String = GetClientIP()
         Dim SM As StationMaster = Nothing
 
-        Using LinkedConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
-            If OpenConnection(LinkedConn) Then
-                SM = InitStation(LinkedConn, ClientIP)
+        Using SQLConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
+            If OpenConnection(SQLConn) Then
+                SM = InitStation(SQLConn, ClientIP)
                 ' For an unregistered address the reply holds the lookup error, and the connection
                 ' event reports the station as not logged on.
-                TagObsMsg = New StationReply(SM)
+                StnMsg = New StationReply(SM)
                 ' JIC we are using this notification in the future...
                 RaiseEvent ClientConnectionChanged(SM, Not SM.IsError)
             Else
-                TagObsMsg = New StationReply(ErrorCode.DatabaseError, "Unable to connect to the database")
+                StnMsg = New StationReply(ErrorCode.DatabaseError, "Unable to connect to the database")
             End If
         End Using
 
         sw.Stop()
 
-        TagObsMsg.CurrentTime = DateTime.Now
+        StnMsg.CurrentTime = DateTime.Now
 
-        Return TagObsMsg
+        Return StnMsg
 
     End Function
 
@@ -564,9 +564,9 @@ ExitPoint:
         Dim StnMsg As New StationReply(ErrorCode.Undefined, "stephen - nondefinitely undefined")
         Dim SM As StationMaster = Nothing
 
-        Using LinkedConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
-            If OpenConnection(LinkedConn) Then
-                SM = InitStation(LinkedConn, ClientIP)
+        Using SQLConn As SqlConnection = New SqlConnection(AppDataFolders.GetSqlConnectionString())
+            If OpenConnection(SQLConn) Then
+                SM = InitStation(SQLConn, ClientIP)
                 ' The log-off event fires with False even when the address is not a known station.
                 StnMsg = New StationReply(SM)
                 ' JIC we are using this notification in the future...
