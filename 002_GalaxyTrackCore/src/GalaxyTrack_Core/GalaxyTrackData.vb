@@ -75,7 +75,7 @@ Public Class GalaxyTrackData
                             ' Any nonzero count, including more than one existing row, gives True.
                             IsDuplicate = CBool(FoundCount)
                             StnMsg.ErrMsg = ""
-                            StnMsg.ErrCode = 0
+                            StnMsg.ErrCode = ErrorCode.NoError
                         End Using
                     Catch ex As Exception
                         StnMsg.ErrCode = ErrorCode.DatabaseError
