@@ -233,7 +233,7 @@ Public Class GalaxyTrackData
                                     GoTo ExitPoint
                                 End If
                                 AppLogger.LogMsgUncond(LogLevel.Verbose, "NextCounter: {0}, BeginNumber: {1}", _
-                                                       NextCounter.ToString, BeginNumber.ToString)
+                                                       NextCounter.ToString, BeginNumber)
                                 ' On success the reply carries the prefix separately, and BeginSN
                                 ' and EndSN hold digits only.
                                 StnMsg.Prefix = BeginPrefix
@@ -502,10 +502,8 @@ ExitPoint:
                 SQLCmd.Parameters.Add(AsSqlParameter("@LotNbr", TagObs.LotNumber, 50, True))
                 SQLCmd.Parameters.Add(AsSqlParameter("@CustomerNbr", TagObs.CustomerNumber, 20, True))
 
-                Dim Result As Integer
-                Result = SQLCmd.ExecuteNonQuery
                 ' Success means exactly one row was inserted.
-                ReturnValue = Result = 1
+                ReturnValue = SQLCmd.ExecuteNonQuery = 1
             End Using
 
         Catch ex As Exception
