@@ -1,5 +1,7 @@
-Namespace My
+Option Strict On
+Option Explicit On
 
-    Partial Friend Class MyApplication
-    End Class
+Namespace My
+Partial Friend Class MyApplication
+End Class
 End Namespace
