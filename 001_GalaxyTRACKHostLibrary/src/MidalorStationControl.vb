@@ -2,7 +2,6 @@ Imports System.ComponentModel
 Imports System.Threading
 
 Imports RenleTro.Logger
-Imports RenleTro.Comm
 Imports RenleTro.Threading
 Imports RenleTro.GalaxyTrack.Midalor
 Imports RenleTro.Utility
