@@ -18,11 +18,11 @@ Public Class CoreUIControl
 #Region "Members"
 
     Private mEndPointName As String = "NetTcpBinding_IGalaxyTrackHostService"
-    Const FAST_POLL_INTERVAL As Integer = 15000
+    Const CONNECTED_POLL_INTERVAL As Integer = 15000
     ''' <summary>
-    ''' The not-connected wait (5 s) is shorter than the connected wait (15 s), despite the names.
+    ''' The not-connected wait (5 s) is shorter than the connected wait (15 s).
     ''' </summary>
-    Const SLOW_POLL_INTERVAL As Integer = 5000
+    Const CONNECT_RETRY_INTERVAL As Integer = 5000
     Const ThreadReportingInterval As Integer = 60 * 60 * 1000
     Const OneDayInterval As Integer = 24 * 60 * 60 * 1000
 
@@ -30,7 +30,7 @@ Public Class CoreUIControl
     ''' ThreadMain lowers this to 1 ms, so the first subscribe attempt happens almost as soon as the
     ''' thread starts.
     ''' </summary>
-    Dim mConnectRetryPeriodMS As Integer = SLOW_POLL_INTERVAL
+    Dim mConnectRetryPeriodMS As Integer = CONNECT_RETRY_INTERVAL
     ''' <summary>
     ''' When set, the next pass unsubscribes the open client and replaces it with a new one. It is
     ''' reset on that pass, so one signal causes one rebuild.
@@ -151,7 +151,7 @@ Public Class CoreUIControl
         Dim waitHandles As WaitHandle() = {mThreadReportingEvent, mConnectRetryEvent, ShutdownEvent}
         Dim threadComplete As Boolean = False
         Dim connectedLastPass As Boolean = False
-        Dim retryTimeMS As Integer = SLOW_POLL_INTERVAL
+        Dim retryTimeMS As Integer = CONNECT_RETRY_INTERVAL
         Dim retryTimer As Stopwatch = New Stopwatch()
 
         Me.mConnectRetryPeriodMS = 1
@@ -207,7 +207,7 @@ Public Class CoreUIControl
                         End If
                     Else
                         ' From now on, each wait lasts up to 15 s.
-                        retryTimeMS = FAST_POLL_INTERVAL
+                        retryTimeMS = CONNECTED_POLL_INTERVAL
                     End If
 
                     If WaitHandle.WaitAny(waitHandles, retryTimeMS, False) = WaitHandle.WaitTimeout Then
