@@ -37,7 +37,7 @@ Public Class CoreUIControl
     ''' </summary>
     Dim mConnectRetryEvent As New ManualResetEvent(False)
     Dim mThreadReportingEvent As ManualResetEvent
-    Dim mIpCallbackHandler As InstanceContext
+    Dim mCallbackContext As InstanceContext
     Dim mGalaxyTrackHostClient As GalaxyTrackHostClient
     Dim mLastThreadReportTime As DateTime
     Dim mLastOneDayReportTime As DateTime
@@ -51,8 +51,8 @@ Public Class CoreUIControl
         mThreadReportingEvent = New ManualResetEvent(False)
         ' Every replacement client reuses this one InstanceContext, so host callbacks always reach
         ' the same handler.
-        mIpCallbackHandler = New InstanceContext(New CoreUICallbackHandler())
-        mGalaxyTrackHostClient = New GalaxyTrackHostClient(mIpCallbackHandler, mEndPointName)
+        mCallbackContext = New InstanceContext(New CoreUICallbackHandler())
+        mGalaxyTrackHostClient = New GalaxyTrackHostClient(mCallbackContext, mEndPointName)
     End Sub
 
 #End Region
@@ -176,7 +176,7 @@ Public Class CoreUIControl
                         mGalaxyTrackHostClient.Abort()
                         ' The new client starts in Created, so IsConnected is False until a call
                         ' opens it.
-                        mGalaxyTrackHostClient = New GalaxyTrackHostClient(mIpCallbackHandler, mEndPointName)
+                        mGalaxyTrackHostClient = New GalaxyTrackHostClient(mCallbackContext, mEndPointName)
                     End If
 
                     If Not Me.IsConnected Then
@@ -196,7 +196,7 @@ Public Class CoreUIControl
                             If mGalaxyTrackHostClient.State <> CommunicationState.Created Then
                                 ' A client whose open failed or dropped stays faulted: use a new one.
                                 mGalaxyTrackHostClient.Abort()
-                                mGalaxyTrackHostClient = New GalaxyTrackHostClient(mIpCallbackHandler, mEndPointName)
+                                mGalaxyTrackHostClient = New GalaxyTrackHostClient(mCallbackContext, mEndPointName)
                             End If
                             ' The first call on a Created WCF client opens its channel. If this
                             ' throws, the exception is logged and connectedLastPass stays
